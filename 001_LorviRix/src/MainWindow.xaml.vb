@@ -1,0 +1,443 @@
+Imports System.Windows
+Imports System.Net.NetworkInformation
+Imports Afw.Interop.ABBObjectAutomationInterfaces
+Imports EmbeddedResources
+
+Class MainWindow
+    Dim strInfoFin As String
+    Dim path As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetName().CodeBase).Replace("file:\", "")
+    Public Sub New()
+        ' The resolver must be registered before InitializeComponent and before any interop type
+        ' is touched, so the interop assemblies can load from the PBS_MULTIPLAN folders when they
+        ' are not beside the executable.
+        AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf AssemblyResolve
+        InitializeComponent()
+        LabelVersion.Content += AppHost.AssemblyHost.Info.Version.ToString
+        ' The window is shown and pumped once before the report is built, because the report is
+        ' gathered on the UI thread inside the constructor and the window would otherwise stay
+        ' blank until it finishes.
+        Me.Show()
+        System.Windows.Forms.Application.DoEvents()
+        GetInfos()
+    End Sub
+
+    Private Sub GetInfos()
+        Dim objNa As NetworkInterface = Nothing
+        Dim strResultat As String = ""
+
+
+        AddToInfoFin(EmbeddedStringReader.ReadString(140))
+        AddToInfoFin(EmbeddedStringReader.ReadString(177))
+        AddToInfoFin(EmbeddedStringReader.ReadString(214))
+        AddToInfoFin(EmbeddedStringReader.ReadString(251))
+        AddToInfoFin(EmbeddedStringReader.ReadString(288))
+        AddToInfoFin(EmbeddedStringReader.ReadString(325))
+        AddToInfoFin(EmbeddedStringReader.ReadString(362))
+        AddToInfoFin(EmbeddedStringReader.ReadString(399))
+        AddToInfoFin(EmbeddedStringReader.ReadString(436))
+        AddToInfoFin(EmbeddedStringReader.ReadString(473))
+        AddToInfoFin(EmbeddedStringReader.ReadString(510))
+        AddToInfoFin("Computer Name :  " & Environment.MachineName)
+        AddToInfoFin("")
+
+        For Each objNa In NetworkInterface.GetAllNetworkInterfaces()
+            ' Interfaces with an empty physical address are skipped. Otherwise the address prints
+            ' as hex with no separators, for example "001122334455".
+            strResultat = objNa.GetPhysicalAddress().ToString
+            If strResultat <> "" Then
+                AddToInfoFin("Mac : " & strResultat)
+                AddToInfoFin("     Name = " & objNa.Name)
+                AddToInfoFin("     Desc = " & objNa.Description)
+                AddToInfoFin("")
+            End If
+        Next
+
+        objNa = Nothing
+
+        'OS Info
+        Dim psGetOS As String
+        Dim psGetServicePack As String
+        Dim psGetVersion As String
+
+        Dim RevMaj As String = Environment.OSVersion.Version.MajorRevision
+        Dim RevMin As String = Environment.OSVersion.Version.MinorRevision
+
+        psGetOS = AppHost.SystemHost.Info.OSFullName
+        ' Defaulting to "Unknown" keeps the Contains calls below from failing on Nothing.
+        If psGetOS Is Nothing Then
+            psGetOS = "Unknown"
+        End If
+        ' Despite the names, psGetServicePack holds the major OS version and psGetVersion the
+        ' minor one, both converted to strings.
+        psGetServicePack = System.Environment.OSVersion.Version.Major
+        psGetVersion = System.Environment.OSVersion.Version.Minor
+
+        AddToInfoFin("")
+        AddToInfoFin(AppHost.SystemHost.Info.OSFullName)
+        AddToInfoFin(AppHost.SystemHost.Info.OSVersion)
+        AddToInfoFin(Environment.OSVersion.ServicePack)
+
+        AddToInfoFin(".Net : " & Environment.Version.ToString())
+
+        ' The specific major-6 checks must stay ahead of the general ">= 6" branch, or they would
+        ' never be reached. And evaluates every operand, so all the embedded strings are read each
+        ' time.
+        If psGetServicePack.ToString() = "6" And psGetVersion.ToString() = EmbeddedStringReader.ReadString(696) And psGetOS.Contains(EmbeddedStringReader.ReadString(699)) Then
+            AddToInfoFin(EmbeddedStringReader.ReadString(754))
+        ElseIf psGetServicePack.ToString() = "6" And psGetVersion.ToString() = EmbeddedStringReader.ReadString(696) And psGetOS.Contains(EmbeddedStringReader.ReadString(767)) Then
+            AddToInfoFin(EmbeddedStringReader.ReadString(754))
+        ElseIf psGetServicePack.ToString() = "6" And psGetVersion.ToString() = EmbeddedStringReader.ReadString(788) Then
+            AddToInfoFin(EmbeddedStringReader.ReadString(791))
+        ElseIf psGetServicePack >= 6 Then
+            'VISTA ...
+            Dim MySearch As New Management.ManagementObjectSearcher(EmbeddedStringReader.ReadString(804), "Select * FROM Win32_OperatingSystem")
+            ' One row is added for each Win32_OperatingSystem instance returned.
+            For Each MyData As Management.ManagementObject In MySearch.Get()
+
+                AddToInfoFin(MyData("Caption"))
+
+            Next
+        Else
+            AddToInfoFin(".Net Framework support - Unknown")
+        End If
+
+        AddToInfoFin("")
+        AddToInfoFin("")
+
+        ' Columns are padded to 20 characters but never truncated, so a longer file name pushes
+        ' the following columns right.
+        AddToInfoFin("File".PadRight(20) & "Modif. Date".PadRight(20) & "Version".PadRight(20))
+        AddToInfoFin("---".PadRight(20) & EmbeddedStringReader.ReadString(1106).PadRight(20) & EmbeddedStringReader.ReadString(1106).PadRight(20))
+        GetAssemblyInfo(EmbeddedStringReader.ReadString(1161))
+        GetAssemblyInfo(EmbeddedStringReader.ReadString(1192))
+        GetAssemblyInfo(EmbeddedStringReader.ReadString(1251))
+        GetAssemblyInfo(EmbeddedStringReader.ReadString(1350))
+        GetAssemblyInfo(EmbeddedStringReader.ReadString(1425))
+        GetAssemblyInfo(EmbeddedStringReader.ReadString(1504))
+        GetAssemblyInfo(EmbeddedStringReader.ReadString(1569))
+        GetAssemblyInfo(EmbeddedStringReader.ReadString(1616))
+        GetAssemblyInfo(EmbeddedStringReader.ReadString(1707))
+        GetAssemblyInfo(EmbeddedStringReader.ReadString(1750))
+        GetAssemblyInfo(EmbeddedStringReader.ReadString(1787))
+        GetAssemblyInfo(EmbeddedStringReader.ReadString(1828))
+        GetAssemblyInfo(EmbeddedStringReader.ReadString(1879))
+        GetAssemblyInfo(EmbeddedStringReader.ReadString(1916))
+        GetAssemblyInfo(EmbeddedStringReader.ReadString(1937))
+        GetAssemblyInfo(EmbeddedStringReader.ReadString(1968))
+        GetAssemblyInfo(EmbeddedStringReader.ReadString(2007))
+        GetAssemblyInfo(EmbeddedStringReader.ReadString(2036))
+        GetAssemblyInfo(EmbeddedStringReader.ReadString(2075))
+
+        CheckStructure()
+
+        ' This must come after CheckStructure, so that the finished report replaces the progress
+        ' lines shown during the structure walk.
+        txtInfo.Text = strInfoFin
+        WriteToFile()
+    End Sub
+
+    ''' <summary>
+    ''' Report.txt is written beside the executable and overwritten, not appended. The text comes
+    ''' from txtInfo, and answering No writes nothing.
+    ''' </summary>
+    Private Sub WriteToFile()
+        Dim bResultat As Boolean
+        If System.IO.File.Exists(path & "\Report.txt") Then
+            If System.Windows.MessageBox.Show(path & "\Report.txt " & Environment.NewLine & "Overwrite ?", "Windows Info", MessageBoxButton.YesNo) = MessageBoxResult.Yes Then
+                bResultat = True
+            End If
+        Else
+            If System.Windows.MessageBox.Show("Save as " & Environment.NewLine & path & "\Report.txt ?", "Windows Info", MessageBoxButton.YesNo) = MessageBoxResult.Yes Then
+                bResultat = True
+            End If
+        End If
+
+        If (bResultat) Then
+            Dim objStream As New System.IO.StreamWriter(path & "\Report.txt", False)
+            objStream.WriteLine(txtInfo.Text)
+            objStream.Close()
+            objStream.Dispose()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Each call adds exactly one line, and passing Nothing adds an empty line.
+    ''' </summary>
+    Private Sub AddToInfoFin(ByVal strInfo As String)
+        strInfoFin = strInfoFin & strInfo & Environment.NewLine
+    End Sub
+
+    ''' <summary>
+    ''' Candidate folders are tried in a fixed order and the first existing file wins. After them
+    ''' come the executable's folder, then PBS_MULTIPLAN\parts, then the same path with
+    ''' "Reports_4.3" replaced by "Reports". An empty path means the file was not found anywhere.
+    ''' </summary>
+    Private Sub GetAssemblyInfo(ByVal assemblyFileName As String)
+        Dim assemblyPath As String = EmbeddedStringReader.ReadString(2330) & assemblyFileName
+        Dim assemblyName As String = assemblyFileName.PadRight(20)
+
+        If Not System.IO.File.Exists(assemblyPath) Then
+            assemblyPath = EmbeddedStringReader.ReadString(2484) & assemblyFileName
+            If Not System.IO.File.Exists(assemblyPath) Then
+                assemblyPath = EmbeddedStringReader.ReadString(2569) & assemblyFileName
+                If Not System.IO.File.Exists(assemblyPath) Then
+                    assemblyPath = EmbeddedStringReader.ReadString(2652) & assemblyFileName
+                    If Not System.IO.File.Exists(assemblyPath) Then
+                        assemblyPath = EmbeddedStringReader.ReadString(2788) & assemblyFileName
+                        If Not System.IO.File.Exists(assemblyPath) Then
+                            assemblyPath = EmbeddedStringReader.ReadString(2928) & assemblyFileName
+                            If Not System.IO.File.Exists(assemblyPath) Then
+                                assemblyPath = EmbeddedStringReader.ReadString(2788) & assemblyFileName
+                                If Not System.IO.File.Exists(assemblyPath) Then
+                                    assemblyPath = EmbeddedStringReader.ReadString(3076) & assemblyFileName
+                                    If Not System.IO.File.Exists(assemblyPath) Then
+                                        assemblyPath = EmbeddedStringReader.ReadString(3203) & assemblyFileName
+                                        If Not System.IO.File.Exists(assemblyPath) Then
+                                            assemblyPath = EmbeddedStringReader.ReadString(3401) & assemblyFileName
+                                            If Not System.IO.File.Exists(assemblyPath) Then
+                                                assemblyPath = EmbeddedStringReader.ReadString(3587) & assemblyFileName
+                                                If Not System.IO.File.Exists(assemblyPath) Then
+                                                    assemblyPath = EmbeddedStringReader.ReadString(3727) & assemblyFileName
+                                                    If Not System.IO.File.Exists(assemblyPath) Then
+                                                        assemblyPath = EmbeddedStringReader.ReadString(3854) & assemblyFileName
+                                                        If Not System.IO.File.Exists(assemblyPath) Then
+                                                            assemblyPath = EmbeddedStringReader.ReadString(3994) & assemblyFileName
+                                                            If Not System.IO.File.Exists(assemblyPath) Then
+                                                                assemblyPath = EmbeddedStringReader.ReadString(4121) & assemblyFileName
+                                                                If Not System.IO.File.Exists(assemblyPath) Then
+                                                                    assemblyPath = EmbeddedStringReader.ReadString(4214) & assemblyFileName
+                                                                    If Not System.IO.File.Exists(assemblyPath) Then
+                                                                        assemblyPath = path & "\" & assemblyFileName
+                                                                        If Not System.IO.File.Exists(assemblyPath) AndAlso Not System.IO.File.Exists(assemblyPath) Then
+                                                                            assemblyPath = Environment.GetEnvironmentVariable("PBS_MULTIPLAN") & "\parts\" & assemblyFileName
+                                                                            If Not System.IO.File.Exists(assemblyPath) Then
+                                                                                assemblyPath = Environment.GetEnvironmentVariable("PBS_MULTIPLAN").Replace("Reports_4.3", "Reports") & "\parts\" & assemblyFileName
+                                                                                If Not System.IO.File.Exists(assemblyPath) Then
+                                                                                    assemblyPath = ""
+                                                                                End If
+                                                                            End If
+                                                                        End If
+                                                                    End If
+                                                                End If
+                                                            End If
+                                                        End If
+                                                    End If
+                                                End If
+                                            End If
+                                        End If
+                                    End If
+                                End If
+                            End If
+                        End If
+                    End If
+                End If
+            End If
+        End If
+
+        Dim fileVersion As String
+        Dim assemblyVersion As String
+        Dim dateModified As String
+
+        Try
+            If assemblyPath = "" Then
+                dateModified = "Not Found"
+            Else
+                Dim lastWriteTime As DateTime = System.IO.File.GetLastWriteTime(assemblyPath)
+                ' In a custom format string "/" is replaced by the current culture's date
+                ' separator, so the date text depends on the workstation's regional settings.
+                dateModified = System.IO.File.GetLastWriteTime(assemblyPath).ToString("yyyy/MM/dd HH:mm")
+            End If
+        Catch ex As Exception
+            dateModified = "Not Found"
+        End Try
+        Try
+            assemblyVersion = System.Reflection.AssemblyName.GetAssemblyName(assemblyPath).Version.ToString
+        Catch ex As Exception
+        End Try
+        ' With an empty or missing path, GetVersionInfo throws and the column shows "Not Found". A
+        ' file with no version resource gives Nothing, which prints as blank.
+        Try
+            fileVersion = System.Diagnostics.FileVersionInfo.GetVersionInfo(assemblyPath).FileVersion
+        Catch ex As Exception
+            fileVersion = "Not Found"
+        End Try
+        If fileVersion Is Nothing Then
+            fileVersion = ""
+        End If
+
+        ' The row is made of the padded name, the date padded to 20 and the file version padded to
+        ' 20.
+        AddToInfoFin(assemblyName & dateModified.PadRight(20) & fileVersion.PadRight(20))
+    End Sub
+
+    ''' <summary>
+    ''' This offers the same overwrite or save prompt again for the report already shown.
+    ''' </summary>
+    Private Sub Button1_Click(sender As Object, e As RoutedEventArgs) Handles ButtonSave.Click
+        WriteToFile()
+    End Sub
+
+    Private Function AssemblyResolve(sender As Object, args As System.ResolveEventArgs) As Reflection.Assembly
+        Try
+
+            Dim requestingAssemblyName As String = args.Name.Split(","c)(0)
+
+            If requestingAssemblyName.StartsWith("Microsoft") Then
+
+                Return Nothing
+            End If
+
+            Dim dllBasePath As String = Environment.GetEnvironmentVariable("PBS_MULTIPLAN") & EmbeddedStringReader.ReadString(4564)
+            Dim libraryPath As String = dllBasePath
+            ' The folder with "Reports_4.3" replaced is listed first, so it wins over the
+            ' unreplaced PBS_MULTIPLAN folder when both hold the file.
+            libraryPath = libraryPath.Replace("Reports_4.3", EmbeddedStringReader.ReadString(4573))
+
+            Dim fileNames As String() = New String() {
+                libraryPath,
+                dllBasePath
+            }
+
+            For Each basePath As String In fileNames
+                Dim parentAssemblyFile As String = basePath & "\" & requestingAssemblyName & ".dll"
+                If System.IO.File.Exists(parentAssemblyFile) Then
+                    Return System.Reflection.Assembly.LoadFrom(parentAssemblyFile)
+                End If
+            Next
+        Catch ex As Exception
+        End Try
+
+        Return Nothing
+    End Function
+
+    Private Sub CheckStructure()
+        Dim objABBApp As ABBSystem = Nothing
+        Dim objABBObjects As ABBObjects = Nothing
+        Dim objABBCursor As ABBStructureCursor
+
+        Try
+            objABBApp = CType(Activator.CreateInstance(Type.GetTypeFromCLSID(New Guid("247109FC-FC95-11D2-A09F-00A0C9D041DF"))), ABBSystems).DefaultSystem()
+
+            objABBObjects = CType(CType(objABBApp, IABBSystem).Item("ABBApplication"), ABBObjects)
+
+            objABBCursor = objABBApp.StructureCursor
+
+        Catch excError As Exception
+            ' If COM activation or the lookups fail, the method returns here and the report is
+            ' saved without the structure sections.
+            Dim Result As System.Windows.Forms.DialogResult = System.Windows.Forms.MessageBox.Show("Agences is not started, Exit.")
+
+            Exit Sub
+        End Try
+
+        AddToInfoFin("")
+        AddToInfoFin(EmbeddedStringReader.ReadString(4746))
+        AddToInfoFin(EmbeddedStringReader.ReadString(4769))
+
+        CType(objABBCursor, IABBStructureCursor).SetCursor("AdminDBFOLDER", "ReportTemplatesDBFOLDER")
+        objABBCursor.MarkSubtree()
+        ' The first CursorNext steps off the starting folder, so the folder set by SetCursor is
+        ' not itself listed.
+        objABBCursor.CursorNext()
+        ' The walk relies on an object named "[Var]" appearing after the marked subtree, because
+        ' that name is the only exit from the loop.
+        While objABBCursor.Object.Name <> "[Var]"
+            If objABBCursor.Object.ObjectType.name = "Folder" Then
+
+                Dim strTemp As ABBAspects = CType(objABBApp.AspectCategories().Item(objABBCursor.Object.id).Aspects, ABBAspects)
+                Dim i As Long
+                Dim j As Long
+
+                ' i is the aspect count with inherited aspects included, and j is the own count
+                ' minus i. For example, 5 in total and 3 own give i = 5 and j = -2, printed as "
+                ' 5 -2".
+                strTemp.IncludeInheritedAspects(True)
+                i = strTemp.Count
+                strTemp.IncludeInheritedAspects(False)
+                j = strTemp.Count - i
+
+                ' Folders whose name contains "<HQ>" get a warning suffix instead of the standard
+                ' one.
+                If objABBCursor.Object.Name.Contains("<HQ>") Then
+                    AddToInfoFin(objABBCursor.Object.id & " _ " & objABBCursor.Object.Name.PadRight(10) & " _ Number of apectCategory host : " & i.ToString.PadLeft(3) & j.ToString.PadLeft(3) & " _ Anormal Sub Folder (HQ) detected")
+                Else
+                    AddToInfoFin(objABBCursor.Object.id & " _ " & objABBCursor.Object.Name.PadRight(10) & " _ Number of apectCategory host : " & i.ToString.PadLeft(3) & j.ToString.PadLeft(3) & EmbeddedStringReader.ReadString(5240))
+                End If
+            End If
+            objABBCursor.CursorNext()
+        End While
+
+        AddToInfoFin("")
+        AddToInfoFin(EmbeddedStringReader.ReadString(5290))
+        AddToInfoFin(EmbeddedStringReader.ReadString(5299))
+
+        Dim iCompteurBis As Integer
+        Dim strDate As String
+        Dim strVer As String
+
+        ' The index runs from 0 to Count - 1. The item named "ABBApplication" is skipped, so it
+        ' gets no row.
+        While iCompteurBis < objABBObjects.Count
+
+            If objABBObjects.Item(iCompteurBis).Name <> "ABBApplication" Then
+                'ADD INFO STRUCT
+                strDate = "Not found"
+                strVer = "Not found"
+
+
+                ' Version and date are only probed when the "\__H" folder exists. Within each
+                ' chain the first existing subfolder wins, and otherwise both stay "Not found".
+                If System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(iCompteurBis).Name & "\__H") Then
+                    If System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(iCompteurBis).Name & EmbeddedStringReader.ReadString(5446)) Then
+                        strVer = EmbeddedStringReader.ReadString(788)
+                    ElseIf System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(iCompteurBis).Name & EmbeddedStringReader.ReadString(5519)) Then
+                        strVer = EmbeddedStringReader.ReadString(696)
+                    ElseIf System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(iCompteurBis).Name & EmbeddedStringReader.ReadString(5594)) Then
+                        strVer = EmbeddedStringReader.ReadString(5659)
+                    ElseIf System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(iCompteurBis).Name & EmbeddedStringReader.ReadString(5662)) Then
+                        strVer = EmbeddedStringReader.ReadString(5725)
+
+
+                    End If
+                    If System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(iCompteurBis).Name & EmbeddedStringReader.ReadString(5728)) Then
+                        strDate = EmbeddedStringReader.ReadString(788)
+                    ElseIf System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(iCompteurBis).Name & EmbeddedStringReader.ReadString(5793)) Then
+                        strDate = EmbeddedStringReader.ReadString(696)
+                    ElseIf System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(iCompteurBis).Name & EmbeddedStringReader.ReadString(5860)) Then
+                        strDate = EmbeddedStringReader.ReadString(5659)
+                    ElseIf System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(iCompteurBis).Name & EmbeddedStringReader.ReadString(5927)) Then
+                        strDate = EmbeddedStringReader.ReadString(5725)
+
+
+                    End If
+                End If
+
+
+                ' The progress lines written straight into txtInfo are temporary. Once
+                ' CheckStructure returns, GetInfos replaces the whole text with strInfoFin.
+                txtInfo.Text = txtInfo.Text & Environment.NewLine & objABBObjects.Item(iCompteurBis).Name & " -- OK"
+
+                System.Windows.Forms.Application.DoEvents()
+
+                strVer = objABBObjects.Item(iCompteurBis).Name.PadRight(10) & strVer & EmbeddedStringReader.ReadString(6011) & strDate
+                AddToInfoFin(strVer)
+            End If
+            iCompteurBis = iCompteurBis + 1
+        End While
+
+        AddToInfoFin("")
+        AddToInfoFin(EmbeddedStringReader.ReadString(6014))
+        AddToInfoFin(EmbeddedStringReader.ReadString(5299))
+        AddToInfoFin(EmbeddedStringReader.ReadString(6035))
+        AddToInfoFin(EmbeddedStringReader.ReadString(6052))
+        AddToInfoFin(EmbeddedStringReader.ReadString(6196))
+        AddToInfoFin(EmbeddedStringReader.ReadString(6281))
+
+        objABBCursor = Nothing
+        objABBApp = Nothing
+        objABBObjects = Nothing
+
+        ButtonSave.Visibility = Visibility.Hidden
+    End Sub
+
+End Class
