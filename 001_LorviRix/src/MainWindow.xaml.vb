@@ -12,7 +12,7 @@ Class MainWindow
         ' are not beside the executable.
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf AssemblyResolve
         InitializeComponent()
-        LabelVersion.Content += AppHost.AssemblyHost.Info.Version.ToString
+        LabelVersion.Content += My.Application.Info.Version.ToString
         ' The window is shown and pumped once before the report is built, because the report is
         ' gathered on the UI thread inside the constructor and the window would otherwise stay
         ' blank until it finishes.
@@ -62,7 +62,7 @@ Class MainWindow
         Dim RevMaj As String = Environment.OSVersion.Version.MajorRevision
         Dim RevMin As String = Environment.OSVersion.Version.MinorRevision
 
-        psGetOS = AppHost.SystemHost.Info.OSFullName
+        psGetOS = My.Computer.Info.OSFullName
         ' Defaulting to "Unknown" keeps the Contains calls below from failing on Nothing.
         If psGetOS Is Nothing Then
             psGetOS = "Unknown"
@@ -73,8 +73,8 @@ Class MainWindow
         psGetVersion = System.Environment.OSVersion.Version.Minor
 
         AddToInfoFin("")
-        AddToInfoFin(AppHost.SystemHost.Info.OSFullName)
-        AddToInfoFin(AppHost.SystemHost.Info.OSVersion)
+        AddToInfoFin(My.Computer.Info.OSFullName)
+        AddToInfoFin(My.Computer.Info.OSVersion)
         AddToInfoFin(Environment.OSVersion.ServicePack)
 
         AddToInfoFin(".Net : " & Environment.Version.ToString())

@@ -11,15 +11,15 @@ Partial Public Class Application
     End Sub
 
     Private Sub Application_Startup(sender As Object, e As StartupEventArgs) Handles Me.Startup
-        AppLogging.Log.WriteEntry(App.Security.Resources.GetString(2033), CType(Constants.GetInteger(760), TraceEventType))
+        My.Application.Log.WriteEntry(App.Security.Resources.GetString(2033), CType(Constants.GetInteger(760), TraceEventType))
     End Sub
 
     Private Sub Application_DispatcherUnhandledException(sender As Object, e As DispatcherUnhandledExceptionEventArgs) Handles Me.DispatcherUnhandledException
         MessageBox.Show(e.Exception.ToString())
-        AppLogging.Log.WriteEntry(App.Security.Resources.GetString(2100), CType(Constants.GetInteger(764), TraceEventType))
-        AppLogging.Log.WriteException(e.Exception)
-        AppLogging.Log.WriteEntry(App.Security.Resources.GetString(2157) & e.Exception.Message)
-        AppLogging.Log.WriteEntry(App.Security.Resources.GetString(2232) & e.Exception.StackTrace)
+        My.Application.Log.WriteEntry(App.Security.Resources.GetString(2100), CType(Constants.GetInteger(764), TraceEventType))
+        My.Application.Log.WriteException(e.Exception)
+        My.Application.Log.WriteEntry(App.Security.Resources.GetString(2157) & e.Exception.Message)
+        My.Application.Log.WriteEntry(App.Security.Resources.GetString(2232) & e.Exception.StackTrace)
         e.Handled = CBool(Constants.GetInteger(768))
     End Sub
 

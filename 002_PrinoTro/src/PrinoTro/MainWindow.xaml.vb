@@ -170,7 +170,7 @@ Class MainWindow
                 i = i + 1
             End While
 
-            LabelLogFilePath.Content += AppLogging.Log.DefaultFileLogWriter.FullLogFileName
+            LabelLogFilePath.Content += My.Application.Log.DefaultFileLogWriter.FullLogFileName
             Dim logToolTip As ToolTip = New ToolTip
             logToolTip.Content = LabelLogFilePath.Content
             ToolTipService.SetToolTip(LabelLogFilePath, logToolTip)
@@ -187,7 +187,7 @@ Class MainWindow
             BtnStart.IsEnabled = True
         End If
 
-        LabelVersion.Content += AppLogging.ProductInfo.Info.Version.ToString
+        LabelVersion.Content += My.Application.Info.Version.ToString
 
         snapShot = New SnapshotWindow(decryptionKey, dataFolder, hSnapshotFolder, scanInterval, Label6.Content)
         snapShot.isDone = True
@@ -360,11 +360,11 @@ Class MainWindow
             End If
 
         Catch ex As Exception
-            AppLogging.Log.WriteEntry(Config.AspectScanException, TraceEventType.Error)
-            AppLogging.Log.WriteException(ex)
-            AppLogging.Log.WriteEntry(lblFile.Content)
-            AppLogging.Log.WriteEntry(currentActiveCategory, TraceEventType.Information)
-            AppLogging.Log.WriteEntry(abbAspect?.Name, TraceEventType.Information)
+            My.Application.Log.WriteEntry(Config.AspectScanException, TraceEventType.Error)
+            My.Application.Log.WriteException(ex)
+            My.Application.Log.WriteEntry(lblFile.Content)
+            My.Application.Log.WriteEntry(currentActiveCategory, TraceEventType.Information)
+            My.Application.Log.WriteEntry(abbAspect?.Name, TraceEventType.Information)
         Finally
             Try
                 tmr = New DispatcherTimer
@@ -372,12 +372,12 @@ Class MainWindow
                 tmr.Interval = New TimeSpan(0, 0, 0, 0, Config.IntervalScan)
                 tmr.Start()
             Catch exc As Exception
-                AppLogging.Log.WriteEntry(Config.FinalTickError, TraceEventType.Error)
-                AppLogging.Log.WriteException(exc)
-                AppLogging.Log.WriteEntry(lblFile.Content)
-                AppLogging.Log.WriteEntry(currentActiveCategory, TraceEventType.Error)
-                AppLogging.Log.WriteEntry(abbAspect?.Name, TraceEventType.Error)
-                AppLogging.Log.WriteEntry(Config.AspectScanIncomplete, TraceEventType.Error)
+                My.Application.Log.WriteEntry(Config.FinalTickError, TraceEventType.Error)
+                My.Application.Log.WriteException(exc)
+                My.Application.Log.WriteEntry(lblFile.Content)
+                My.Application.Log.WriteEntry(currentActiveCategory, TraceEventType.Error)
+                My.Application.Log.WriteEntry(abbAspect?.Name, TraceEventType.Error)
+                My.Application.Log.WriteEntry(Config.AspectScanIncomplete, TraceEventType.Error)
 
             End Try
 
@@ -391,8 +391,8 @@ Class MainWindow
             CheckSnapshotList()
             Service()
         Catch ex As Exception
-            AppLogging.Log.WriteEntry(Config.ServiceStartError, TraceEventType.Error)
-            AppLogging.Log.WriteException(ex)
+            My.Application.Log.WriteEntry(Config.ServiceStartError, TraceEventType.Error)
+            My.Application.Log.WriteException(ex)
         End Try
     End Sub
 
@@ -476,8 +476,8 @@ Class MainWindow
                         File.Move(currentFile, renameFile)
                     Catch ex As Exception
                         MessageBox.Show(currentFile & " ARCHIVE files are currently being using by another process. Please close the application outside this service and remove the file")
-                        AppLogging.Log.WriteEntry(currentFile & " ARCHIVE files are currently being using by another process. Please close the application outside this service and remove the file", TraceEventType.Error)
-                        AppLogging.Log.WriteException(ex)
+                        My.Application.Log.WriteEntry(currentFile & " ARCHIVE files are currently being using by another process. Please close the application outside this service and remove the file", TraceEventType.Error)
+                        My.Application.Log.WriteException(ex)
                     End Try
                 Next
 
@@ -492,8 +492,8 @@ Class MainWindow
                         File.Move(currentFile, renameFile)
                     Catch ex As Exception
                         MessageBox.Show(currentFile & " ARCHIVE files are currently being using by another process. Please close the application outside this service and remove the file")
-                        AppLogging.Log.WriteEntry(currentFile & " ARCHIVE files are currently being using by another process. Please close the application outside this service and remove the file", TraceEventType.Error)
-                        AppLogging.Log.WriteException(ex)
+                        My.Application.Log.WriteEntry(currentFile & " ARCHIVE files are currently being using by another process. Please close the application outside this service and remove the file", TraceEventType.Error)
+                        My.Application.Log.WriteException(ex)
                     End Try
                 Next
                 ' After archiving, each counted category starts the new run at IntervalStart.
@@ -511,8 +511,8 @@ Class MainWindow
 
         Catch ex As Exception
             Dim result As MessageBoxResult = MessageBox.Show(Config.SerciveError)
-            AppLogging.Log.WriteEntry(Config.ServiceGraphicError, TraceEventType.Error)
-            AppLogging.Log.WriteException(ex)
+            My.Application.Log.WriteEntry(Config.ServiceGraphicError, TraceEventType.Error)
+            My.Application.Log.WriteException(ex)
         End Try
 
 

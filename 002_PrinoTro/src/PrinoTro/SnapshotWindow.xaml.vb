@@ -178,7 +178,7 @@ Partial Public Class SnapshotWindow
 
             Catch ex As Exception
 
-                AppLogging.Log.WriteEntry(convFileName, TraceEventType.Warning)
+                My.Application.Log.WriteEntry(convFileName, TraceEventType.Warning)
 
 
                 isDone = True
@@ -228,8 +228,8 @@ Partial Public Class SnapshotWindow
                 elementStorage = New ElementStorage(objectManager)
                 dcElement = elementStorage.GetElement(viewAspectCombination)
 
-                Dim lWidth As Integer = AppLogging.Display.Screen.Bounds.Width
-                Dim lHeight As Integer = AppLogging.Display.Screen.Bounds.Height
+                Dim lWidth As Integer = My.Computer.Screen.Bounds.Width
+                Dim lHeight As Integer = My.Computer.Screen.Bounds.Height
 
 
                 SFPrecision = 10 'Sets a typical distance that will be covered by each snapshot.
@@ -412,9 +412,9 @@ Partial Public Class SnapshotWindow
             End Try
 
         Catch x As Exception
-            AppLogging.Log.WriteEntry(My.Resources.Security, TraceEventType.Error)
-            AppLogging.Log.WriteException(x)
-            AppLogging.Log.WriteEntry(convFileName, TraceEventType.Error)
+            My.Application.Log.WriteEntry(My.Resources.Security, TraceEventType.Error)
+            My.Application.Log.WriteException(x)
+            My.Application.Log.WriteEntry(convFileName, TraceEventType.Error)
             isDone = True
             Exit Sub
         End Try
@@ -469,9 +469,9 @@ Partial Public Class SnapshotWindow
                     PackageStore.RemovePackage(uriSource2)
                 End If
             Catch ext0 As Exception
-                AppLogging.Log.WriteEntry(My.Resources.RepError, TraceEventType.Error)
-                AppLogging.Log.WriteException(ext0)
-                AppLogging.Log.WriteEntry(My.Resources.RepError + ext0.StackTrace, TraceEventType.Error)
+                My.Application.Log.WriteEntry(My.Resources.RepError, TraceEventType.Error)
+                My.Application.Log.WriteException(ext0)
+                My.Application.Log.WriteEntry(My.Resources.RepError + ext0.StackTrace, TraceEventType.Error)
             End Try
         End Try
 
@@ -593,9 +593,9 @@ Partial Public Class SnapshotWindow
             stream.Dispose()
             stream = Nothing
         Catch ex As Exception
-            AppLogging.Log.WriteEntry(My.Resources.Streaming, TraceEventType.Error)
-            AppLogging.Log.WriteException(ex)
-            AppLogging.Log.WriteEntry(My.Resources.Streaming + ex.StackTrace, TraceEventType.Error)
+            My.Application.Log.WriteEntry(My.Resources.Streaming, TraceEventType.Error)
+            My.Application.Log.WriteException(ex)
+            My.Application.Log.WriteEntry(My.Resources.Streaming + ex.StackTrace, TraceEventType.Error)
         End Try
         isDone = True
 
@@ -616,9 +616,9 @@ Partial Public Class SnapshotWindow
             MediaTimer.Start()
 
         Catch ex As Exception
-            AppLogging.Log.WriteEntry(My.Resources.Timer, TraceEventType.Error)
-            AppLogging.Log.WriteException(ex)
-            AppLogging.Log.WriteEntry(My.Resources.Timer + ex.StackTrace, TraceEventType.Error)
+            My.Application.Log.WriteEntry(My.Resources.Timer, TraceEventType.Error)
+            My.Application.Log.WriteException(ex)
+            My.Application.Log.WriteEntry(My.Resources.Timer + ex.StackTrace, TraceEventType.Error)
         End Try
     End Sub
 

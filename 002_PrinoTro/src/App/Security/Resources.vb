@@ -1,0 +1,8 @@
+' Stand-in: the real reader decodes strings hidden in a resource that is not in the source; this one decodes nothing and returns an empty string.
+Namespace App.Security
+Friend NotInheritable Class Resources
+    Protected Friend Shared Function GetString(ByVal index As Integer) As String
+        Return ""
+    End Function
+End Class
+End Namespace
