@@ -31,12 +31,9 @@ Namespace AfwDynamicGraphics
         Inherits UserControl
         Implements IDisposable
 
-        Private host As IViewPanelHost
-
         Public ReadOnly Property Context As Context
 
         Public Sub SetHost(ByVal host As IViewPanelHost)
-            Me.host = host
         End Sub
 
         Public Sub Resize(ByVal size As Size)
@@ -48,7 +45,6 @@ Namespace AfwDynamicGraphics
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            host = Nothing
         End Sub
     End Class
 

@@ -4,11 +4,14 @@
 Namespace ABB.xA.Core
 
     Public NotInheritable Class System800xA
+        ' What every call that needs a running system throws with.
+        Friend Const NotRunning As String = "No plant control system is running on this machine."
+
         Private Sub New()
         End Sub
 
         Public Shared Function GetCurrent() As System800xA
-            Throw New InvalidOperationException("No plant control system is running on this machine.")
+            Throw New InvalidOperationException(NotRunning)
         End Function
     End Class
 
@@ -21,7 +24,7 @@ Namespace ABB.xA.Core.AspectObjects
         End Sub
 
         Public Shared Function CreateObjectManager(ByVal system As System800xA) As IDisposableObjectManager
-            Throw New InvalidOperationException("No plant control system is running on this machine.")
+            Throw New InvalidOperationException(System800xA.NotRunning)
         End Function
     End Class
 

@@ -28,7 +28,7 @@ Namespace ABB.xA.ProcessGraphics.Design
         End Sub
 
         Public Function GetElement(ByVal aspect As IAspect) As Element
-            Throw New InvalidOperationException("No plant control system is running on this machine.")
+            Throw New InvalidOperationException(ABB.xA.Core.System800xA.NotRunning)
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -82,7 +82,7 @@ Namespace ABB.xA.ProcessGraphics.Adapter.Implementation
         Implements IDisposable
 
         Public Sub New(ByVal context As Object, ByVal aspectId As String, ByVal mode As OperationalMode, ByVal options As Object)
-            Throw New InvalidOperationException("No plant control system is running on this machine.")
+            Throw New InvalidOperationException(ABB.xA.Core.System800xA.NotRunning)
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
