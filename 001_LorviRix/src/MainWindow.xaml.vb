@@ -90,13 +90,14 @@ Class MainWindow
             AddToInfoFin(EmbeddedStringReader.ReadString(791))
         ElseIf psGetServicePack >= 6 Then
             'VISTA ...
-            Dim MySearch As New Management.ManagementObjectSearcher(EmbeddedStringReader.ReadString(804), "Select * FROM Win32_OperatingSystem")
-            ' One row is added for each Win32_OperatingSystem instance returned.
-            For Each MyData As Management.ManagementObject In MySearch.Get()
+            Using MySearch As New Management.ManagementObjectSearcher(EmbeddedStringReader.ReadString(804), "Select * FROM Win32_OperatingSystem"), MyResults As Management.ManagementObjectCollection = MySearch.Get()
+                ' One row is added for each Win32_OperatingSystem instance returned.
+                For Each MyData As Management.ManagementObject In MyResults
 
-                AddToInfoFin(MyData("Caption"))
+                    AddToInfoFin(MyData("Caption"))
 
-            Next
+                Next
+            End Using
         Else
             AddToInfoFin(".Net Framework support - Unknown")
         End If
@@ -153,10 +154,13 @@ Class MainWindow
         End If
 
         If (bResultat) Then
-            Dim objStream As New System.IO.StreamWriter(path & "\Report.txt", False)
-            objStream.WriteLine(txtInfo.Text)
-            objStream.Close()
-            objStream.Dispose()
+            Try
+                Using objStream As New System.IO.StreamWriter(path & "\Report.txt", False)
+                    objStream.WriteLine(txtInfo.Text)
+                End Using
+            Catch ex As Exception
+                System.Windows.MessageBox.Show(ex.Message, "Windows Info")
+            End Try
         End If
     End Sub
 
@@ -211,7 +215,7 @@ Class MainWindow
                                                                         If Not System.IO.File.Exists(assemblyPath) AndAlso Not System.IO.File.Exists(assemblyPath) Then
                                                                             assemblyPath = Environment.GetEnvironmentVariable("PBS_MULTIPLAN") & "\parts\" & assemblyFileName
                                                                             If Not System.IO.File.Exists(assemblyPath) Then
-                                                                                assemblyPath = Environment.GetEnvironmentVariable("PBS_MULTIPLAN").Replace("Reports_4.3", "Reports") & "\parts\" & assemblyFileName
+                                                                                assemblyPath = Replace(Environment.GetEnvironmentVariable("PBS_MULTIPLAN"), "Reports_4.3", "Reports") & "\parts\" & assemblyFileName
                                                                                 If Not System.IO.File.Exists(assemblyPath) Then
                                                                                     assemblyPath = ""
                                                                                 End If
