@@ -249,6 +249,7 @@ Class MainWindow
 
             Else
                 ProgrammaticallyStopService(False)
+                Return
             End If
         End If
 
@@ -303,9 +304,9 @@ Class MainWindow
 
     Private Sub UpdateGraphics()
         Try
-            ' Each tick drops the old timer and the Finally block starts a new one. So only one
-            ' timer is pending, and the next tick comes Config.IntervalScan ms after this one
-            ' ends, even after an exception or the Return below.
+            ' Each tick drops the old timer and the Finally block starts a new one while the
+            ' service runs. So only one timer is pending, and the next tick comes
+            ' Config.IntervalScan ms after this one ends, even after an exception.
             If tmr IsNot Nothing Then
                 tmr.IsEnabled = False
                 tmr.Stop()
@@ -367,10 +368,12 @@ Class MainWindow
             My.Application.Log.WriteEntry(abbAspect?.Name, TraceEventType.Information)
         Finally
             Try
-                tmr = New DispatcherTimer
-                AddHandler tmr.Tick, AddressOf Me.UpdateGraphics
-                tmr.Interval = New TimeSpan(0, 0, 0, 0, Config.IntervalScan)
-                tmr.Start()
+                If serviceReady = True Then
+                    tmr = New DispatcherTimer
+                    AddHandler tmr.Tick, AddressOf Me.UpdateGraphics
+                    tmr.Interval = New TimeSpan(0, 0, 0, 0, Config.IntervalScan)
+                    tmr.Start()
+                End If
             Catch exc As Exception
                 My.Application.Log.WriteEntry(Config.FinalTickError, TraceEventType.Error)
                 My.Application.Log.WriteException(exc)
@@ -417,13 +420,14 @@ Class MainWindow
                     End If
 
                     LblMac.Text = LblMac.Text & Environment.NewLine & abbSystem.AspectCategories.Item(category).Name.PadRight(Config.AspectCategoryFill) & Config.InstanceMarker & categoryAspects.Count.ToString
-                    ' Categories with no aspects, or whose lookup throws into the empty catch, get
-                    ' no counter and are never scanned.
+                    ' Categories with no aspects, or whose lookup throws (logged below), get no
+                    ' counter and are never scanned.
                     If categoryAspects.Count > 0 Then
                         snapCounterAspects.Add(category, Config.AspectStart)
                     End If
                 Catch ex As Exception
-
+                    My.Application.Log.WriteEntry(category, TraceEventType.Warning)
+                    My.Application.Log.WriteException(ex)
                 End Try
 
             Next
@@ -678,13 +682,19 @@ Class MainWindow
         ' Each data file is decrypted into a file of the same name in decryptFolder, which was
         ' emptied first so it holds only this pass's output.
         Dim bbafiles() As String = Directory.GetFiles(dataFolder)
-        For Each filename In bbafiles
-            Dim fileData As String = snapShot.Decrypt(filename, decryptionKey)
-            Dim writer As New IO.StreamWriter(decryptFolder & filename.Substring(dataFolder.Length), False)
-            writer.WriteLine(fileData)
-            writer.Close()
-            writer.Dispose()
-        Next
+        Try
+            For Each filename In bbafiles
+                Dim fileData As String = snapShot.Decrypt(filename, decryptionKey)
+                Using writer As New IO.StreamWriter(decryptFolder & filename.Substring(dataFolder.Length), False)
+                    writer.WriteLine(fileData)
+                End Using
+            Next
+        Catch ex As Exception
+            Me.Cursor = Nothing
+            MessageBox.Show(ex.Message)
+            My.Application.Log.WriteException(ex)
+            Return
+        End Try
 
         Me.Cursor = Nothing
         Dim r As MessageBoxResult = MessageBox.Show("Complete")
@@ -693,14 +703,18 @@ Class MainWindow
 
     Private Sub Window_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
 
-        ' Counters go back to IntervalStart and the 800xA references are dropped before the object
-        ' manager and snapshot window are disposed.
+        ' Counters go back to IntervalStart, the scan timer stops, and the 800xA references are
+        ' dropped before the object manager and snapshot window are disposed.
         For Each APO As String In snapshotList.Keys
             If snapCounterAspects.ContainsKey(APO) Then
                 snapCounterAspects.Item(APO) = Config.IntervalStart
             End If
         Next
 
+        serviceReady = False
+        If tmr IsNot Nothing Then
+            tmr.Stop()
+        End If
         abbSystem = Nothing
         systems = Nothing
         abbAspect = Nothing

@@ -207,6 +207,9 @@ Partial Public Class SnapshotWindow
             Try
                 systemAccessAdapter = New SystemAccessAdapter(objectManager.Context, viewAspectCombination.Id, ABB.xA.ProcessGraphics.Adapter.Implementation.OperationalMode.Runtime, Nothing)
             Catch ex As Exception
+                My.Application.Log.WriteEntry(convFileName, TraceEventType.Warning)
+                My.Application.Log.WriteException(ex)
+                isDone = True
                 Return
             End Try
 
@@ -235,7 +238,7 @@ Partial Public Class SnapshotWindow
                 SFPrecision = 10 'Sets a typical distance that will be covered by each snapshot.
 
                 If dcElement.Width * SFPrecision < MinimumAssystWidth Then
-                    SFPrecision = MinimumGraphicWidth / dcElement.Width
+                    SFPrecision = MinimumAssystWidth / dcElement.Width
                 End If
 
                 If (dcElement.Width * SFPrecision > lWidth) Then
@@ -243,7 +246,7 @@ Partial Public Class SnapshotWindow
                 End If
 
                 If (dcElement.Height * SFPrecision > lHeight - 200) Then
-                    SFPrecision = lHeight / dcElement.Height 'Makes sure that our snapshot is not longer than the user screen. 200 is to account for the windows bars
+                    SFPrecision = (lHeight - 200) / dcElement.Height 'Makes sure that our snapshot is not longer than the user screen. 200 is to account for the windows bars
                 End If
 
                 SnapshotCanvas.Width = dcElement.Width * SFPrecision + 360
@@ -285,7 +288,7 @@ Partial Public Class SnapshotWindow
                 query = scode + Environment.NewLine
 
                 p = 0
-                If (dcElement.ExpressionVariables.Count > 4) Then
+                If (dcElement.ExpressionVariables.Count > 0) Then
                     query += Environment.NewLine
                     While (p < dcElement.ExpressionVariables.Count)
                         query = String.Concat(query, My.Resources.ReplayDefaultExpressionVariable, dcElement.ExpressionVariables.Item(p).Name, My.Resources.ReplayDefaultEVariable, dcElement.ExpressionVariables.Item(p).Expression.GetPresentation(True, False, True, False), Environment.NewLine)
@@ -397,16 +400,16 @@ Partial Public Class SnapshotWindow
                 End If
 
                 convFileName = String.Concat(ReputationRecipes, convFileName)
-                Dim logWriter As StreamWriter
                 Dim text As String
 
-                logWriter = New StreamWriter(convFileName, False)
-                text = New StringCipher(sCryptoPasswd).Encrypt(query)
-                logWriter.WriteLine(text)
-                logWriter.Close()
-                logWriter.Dispose()
+                Using logWriter As New StreamWriter(convFileName, False)
+                    text = New StringCipher(sCryptoPasswd).Encrypt(query)
+                    logWriter.WriteLine(text)
+                End Using
 
             Catch y As Exception
+                My.Application.Log.WriteEntry(convFileName, TraceEventType.Error)
+                My.Application.Log.WriteException(y)
                 isDone = True
                 Exit Sub
             End Try
@@ -461,6 +464,8 @@ Partial Public Class SnapshotWindow
                 ms.Close()
             End Using
         Catch putMyException0 As Exception
+            My.Application.Log.WriteEntry(My.Resources.RepError, TraceEventType.Error)
+            My.Application.Log.WriteException(putMyException0)
             myBitmapImage = Nothing
             Return
         Finally
@@ -565,7 +570,11 @@ Partial Public Class SnapshotWindow
 
             Dim n As Integer = 0
             Do While (graphicsViewerControl.IsLoaded = False Or ModelMode = True) AndAlso n < ConfigValueInterval ' Must wait until the control is fully loaded
-                Thread.Sleep(ConfigValueTimer)
+                ' The dispatcher keeps running during the wait, so that the control can load.
+                Dim frame As New DispatcherFrame()
+                Dim wait As New DispatcherTimer(TimeSpan.FromMilliseconds(ConfigValueTimer), DispatcherPriority.Background, Sub(s, a) frame.Continue = False, Dispatcher)
+                Dispatcher.PushFrame(frame)
+                wait.Stop()
                 n = n + 1
             Loop
 
@@ -585,13 +594,10 @@ Partial Public Class SnapshotWindow
             convFileName = convFileName.Replace(My.Resources.SpecialSSPC, My.Resources.PathSeperator) ' Fix problems on UTF8
 
             convFileName = String.Concat(ReputationStream, convFileName)
-            Dim stream As New FileStream(convFileName, FileMode.Create)
-
-            encoder.Frames.Add(BitmapFrame.Create(myBitmapImage))
-            encoder.Save(stream)
-            stream.Close()
-            stream.Dispose()
-            stream = Nothing
+            Using stream As New FileStream(convFileName, FileMode.Create)
+                encoder.Frames.Add(BitmapFrame.Create(myBitmapImage))
+                encoder.Save(stream)
+            End Using
         Catch ex As Exception
             My.Application.Log.WriteEntry(My.Resources.Streaming, TraceEventType.Error)
             My.Application.Log.WriteException(ex)
