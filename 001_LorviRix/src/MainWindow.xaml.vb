@@ -4,7 +4,7 @@ Imports Afw.Interop.ABBObjectAutomationInterfaces
 Imports EmbeddedResources
 
 Class MainWindow
-    Dim strInfoFin As String
+    Dim strReport As String
     Dim path As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetName().CodeBase).Replace("file:\", "")
     Public Sub New()
         ' The resolver must be registered before InitializeComponent and before any interop type
@@ -23,92 +23,88 @@ Class MainWindow
 
     Private Sub GetInfos()
         Dim objNa As NetworkInterface = Nothing
-        Dim strResultat As String = ""
+        Dim macAddress As String = ""
 
 
-        AddToInfoFin(EmbeddedStringReader.ReadString(140))
-        AddToInfoFin(EmbeddedStringReader.ReadString(177))
-        AddToInfoFin(EmbeddedStringReader.ReadString(214))
-        AddToInfoFin(EmbeddedStringReader.ReadString(251))
-        AddToInfoFin(EmbeddedStringReader.ReadString(288))
-        AddToInfoFin(EmbeddedStringReader.ReadString(325))
-        AddToInfoFin(EmbeddedStringReader.ReadString(362))
-        AddToInfoFin(EmbeddedStringReader.ReadString(399))
-        AddToInfoFin(EmbeddedStringReader.ReadString(436))
-        AddToInfoFin(EmbeddedStringReader.ReadString(473))
-        AddToInfoFin(EmbeddedStringReader.ReadString(510))
-        AddToInfoFin("Computer Name :  " & Environment.MachineName)
-        AddToInfoFin("")
+        AddToReport(EmbeddedStringReader.ReadString(140))
+        AddToReport(EmbeddedStringReader.ReadString(177))
+        AddToReport(EmbeddedStringReader.ReadString(214))
+        AddToReport(EmbeddedStringReader.ReadString(251))
+        AddToReport(EmbeddedStringReader.ReadString(288))
+        AddToReport(EmbeddedStringReader.ReadString(325))
+        AddToReport(EmbeddedStringReader.ReadString(362))
+        AddToReport(EmbeddedStringReader.ReadString(399))
+        AddToReport(EmbeddedStringReader.ReadString(436))
+        AddToReport(EmbeddedStringReader.ReadString(473))
+        AddToReport(EmbeddedStringReader.ReadString(510))
+        AddToReport("Computer Name :  " & Environment.MachineName)
+        AddToReport("")
 
         For Each objNa In NetworkInterface.GetAllNetworkInterfaces()
             ' Interfaces with an empty physical address are skipped. Otherwise the address prints
             ' as hex with no separators, for example "001122334455".
-            strResultat = objNa.GetPhysicalAddress().ToString
-            If strResultat <> "" Then
-                AddToInfoFin("Mac : " & strResultat)
-                AddToInfoFin("     Name = " & objNa.Name)
-                AddToInfoFin("     Desc = " & objNa.Description)
-                AddToInfoFin("")
+            macAddress = objNa.GetPhysicalAddress().ToString
+            If macAddress <> "" Then
+                AddToReport("Mac : " & macAddress)
+                AddToReport("     Name = " & objNa.Name)
+                AddToReport("     Desc = " & objNa.Description)
+                AddToReport("")
             End If
         Next
 
         objNa = Nothing
 
         'OS Info
-        Dim psGetOS As String
-        Dim psGetServicePack As String
-        Dim psGetVersion As String
+        Dim osName As String
+        Dim osMajorVersion As String
+        Dim osMinorVersion As String
 
-        Dim RevMaj As String = Environment.OSVersion.Version.MajorRevision
-        Dim RevMin As String = Environment.OSVersion.Version.MinorRevision
-
-        psGetOS = My.Computer.Info.OSFullName
+        osName = My.Computer.Info.OSFullName
         ' Defaulting to "Unknown" keeps the Contains calls below from failing on Nothing.
-        If psGetOS Is Nothing Then
-            psGetOS = "Unknown"
+        If osName Is Nothing Then
+            osName = "Unknown"
         End If
-        ' Despite the names, psGetServicePack holds the major OS version and psGetVersion the
-        ' minor one, both converted to strings.
-        psGetServicePack = System.Environment.OSVersion.Version.Major
-        psGetVersion = System.Environment.OSVersion.Version.Minor
+        ' Both versions are kept as strings.
+        osMajorVersion = System.Environment.OSVersion.Version.Major
+        osMinorVersion = System.Environment.OSVersion.Version.Minor
 
-        AddToInfoFin("")
-        AddToInfoFin(My.Computer.Info.OSFullName)
-        AddToInfoFin(My.Computer.Info.OSVersion)
-        AddToInfoFin(Environment.OSVersion.ServicePack)
+        AddToReport("")
+        AddToReport(My.Computer.Info.OSFullName)
+        AddToReport(My.Computer.Info.OSVersion)
+        AddToReport(Environment.OSVersion.ServicePack)
 
-        AddToInfoFin(".Net : " & Environment.Version.ToString())
+        AddToReport(".Net : " & Environment.Version.ToString())
 
         ' The specific major-6 checks must stay ahead of the general ">= 6" branch, or they would
         ' never be reached. And evaluates every operand, so all the embedded strings are read each
         ' time.
-        If psGetServicePack.ToString() = "6" And psGetVersion.ToString() = EmbeddedStringReader.ReadString(696) And psGetOS.Contains(EmbeddedStringReader.ReadString(699)) Then
-            AddToInfoFin(EmbeddedStringReader.ReadString(754))
-        ElseIf psGetServicePack.ToString() = "6" And psGetVersion.ToString() = EmbeddedStringReader.ReadString(696) And psGetOS.Contains(EmbeddedStringReader.ReadString(767)) Then
-            AddToInfoFin(EmbeddedStringReader.ReadString(754))
-        ElseIf psGetServicePack.ToString() = "6" And psGetVersion.ToString() = EmbeddedStringReader.ReadString(788) Then
-            AddToInfoFin(EmbeddedStringReader.ReadString(791))
-        ElseIf psGetServicePack >= 6 Then
+        If osMajorVersion = "6" And osMinorVersion = EmbeddedStringReader.ReadString(696) And osName.Contains(EmbeddedStringReader.ReadString(699)) Then
+            AddToReport(EmbeddedStringReader.ReadString(754))
+        ElseIf osMajorVersion = "6" And osMinorVersion = EmbeddedStringReader.ReadString(696) And osName.Contains(EmbeddedStringReader.ReadString(767)) Then
+            AddToReport(EmbeddedStringReader.ReadString(754))
+        ElseIf osMajorVersion = "6" And osMinorVersion = EmbeddedStringReader.ReadString(788) Then
+            AddToReport(EmbeddedStringReader.ReadString(791))
+        ElseIf osMajorVersion >= 6 Then
             'VISTA ...
             Using MySearch As New Management.ManagementObjectSearcher(EmbeddedStringReader.ReadString(804), "Select * FROM Win32_OperatingSystem"), MyResults As Management.ManagementObjectCollection = MySearch.Get()
                 ' One row is added for each Win32_OperatingSystem instance returned.
                 For Each MyData As Management.ManagementObject In MyResults
 
-                    AddToInfoFin(MyData("Caption"))
+                    AddToReport(MyData("Caption"))
 
                 Next
             End Using
         Else
-            AddToInfoFin(".Net Framework support - Unknown")
+            AddToReport(".Net Framework support - Unknown")
         End If
 
-        AddToInfoFin("")
-        AddToInfoFin("")
+        AddToReport("")
+        AddToReport("")
 
         ' Columns are padded to 20 characters but never truncated, so a longer file name pushes
         ' the following columns right.
-        AddToInfoFin("File".PadRight(20) & "Modif. Date".PadRight(20) & "Version".PadRight(20))
-        AddToInfoFin("---".PadRight(20) & EmbeddedStringReader.ReadString(1106).PadRight(20) & EmbeddedStringReader.ReadString(1106).PadRight(20))
+        AddToReport("File".PadRight(20) & "Modif. Date".PadRight(20) & "Version".PadRight(20))
+        AddToReport("---".PadRight(20) & EmbeddedStringReader.ReadString(1106).PadRight(20) & EmbeddedStringReader.ReadString(1106).PadRight(20))
         GetAssemblyInfo(EmbeddedStringReader.ReadString(1161))
         GetAssemblyInfo(EmbeddedStringReader.ReadString(1192))
         GetAssemblyInfo(EmbeddedStringReader.ReadString(1251))
@@ -133,7 +129,7 @@ Class MainWindow
 
         ' This must come after CheckStructure, so that the finished report replaces the progress
         ' lines shown during the structure walk.
-        txtInfo.Text = strInfoFin
+        txtInfo.Text = strReport
         WriteToFile()
     End Sub
 
@@ -142,18 +138,18 @@ Class MainWindow
     ''' from txtInfo, and answering No writes nothing.
     ''' </summary>
     Private Sub WriteToFile()
-        Dim bResultat As Boolean
+        Dim saveReport As Boolean
         If System.IO.File.Exists(path & "\Report.txt") Then
             If System.Windows.MessageBox.Show(path & "\Report.txt " & Environment.NewLine & "Overwrite ?", "Windows Info", MessageBoxButton.YesNo) = MessageBoxResult.Yes Then
-                bResultat = True
+                saveReport = True
             End If
         Else
             If System.Windows.MessageBox.Show("Save as " & Environment.NewLine & path & "\Report.txt ?", "Windows Info", MessageBoxButton.YesNo) = MessageBoxResult.Yes Then
-                bResultat = True
+                saveReport = True
             End If
         End If
 
-        If (bResultat) Then
+        If (saveReport) Then
             Try
                 Using objStream As New System.IO.StreamWriter(path & "\Report.txt", False)
                     objStream.WriteLine(txtInfo.Text)
@@ -167,8 +163,8 @@ Class MainWindow
     ''' <summary>
     ''' Each call adds exactly one line, and passing Nothing adds an empty line.
     ''' </summary>
-    Private Sub AddToInfoFin(ByVal strInfo As String)
-        strInfoFin = strInfoFin & strInfo & Environment.NewLine
+    Private Sub AddToReport(ByVal strInfo As String)
+        strReport = strReport & strInfo & Environment.NewLine
     End Sub
 
     ''' <summary>
@@ -212,7 +208,7 @@ Class MainWindow
                                                                     assemblyPath = EmbeddedStringReader.ReadString(4214) & assemblyFileName
                                                                     If Not System.IO.File.Exists(assemblyPath) Then
                                                                         assemblyPath = path & "\" & assemblyFileName
-                                                                        If Not System.IO.File.Exists(assemblyPath) AndAlso Not System.IO.File.Exists(assemblyPath) Then
+                                                                        If Not System.IO.File.Exists(assemblyPath) Then
                                                                             assemblyPath = Environment.GetEnvironmentVariable("PBS_MULTIPLAN") & "\parts\" & assemblyFileName
                                                                             If Not System.IO.File.Exists(assemblyPath) Then
                                                                                 assemblyPath = Replace(Environment.GetEnvironmentVariable("PBS_MULTIPLAN"), "Reports_4.3", "Reports") & "\parts\" & assemblyFileName
@@ -239,24 +235,18 @@ Class MainWindow
         End If
 
         Dim fileVersion As String
-        Dim assemblyVersion As String
         Dim dateModified As String
 
         Try
             If assemblyPath = "" Then
                 dateModified = "Not Found"
             Else
-                Dim lastWriteTime As DateTime = System.IO.File.GetLastWriteTime(assemblyPath)
                 ' In a custom format string "/" is replaced by the current culture's date
                 ' separator, so the date text depends on the workstation's regional settings.
                 dateModified = System.IO.File.GetLastWriteTime(assemblyPath).ToString("yyyy/MM/dd HH:mm")
             End If
         Catch ex As Exception
             dateModified = "Not Found"
-        End Try
-        Try
-            assemblyVersion = System.Reflection.AssemblyName.GetAssemblyName(assemblyPath).Version.ToString
-        Catch ex As Exception
         End Try
         ' With an empty or missing path, GetVersionInfo throws and the column shows "Not Found". A
         ' file with no version resource gives Nothing, which prints as blank.
@@ -271,13 +261,13 @@ Class MainWindow
 
         ' The row is made of the padded name, the date padded to 20 and the file version padded to
         ' 20.
-        AddToInfoFin(assemblyName & dateModified.PadRight(20) & fileVersion.PadRight(20))
+        AddToReport(assemblyName & dateModified.PadRight(20) & fileVersion.PadRight(20))
     End Sub
 
     ''' <summary>
     ''' This offers the same overwrite or save prompt again for the report already shown.
     ''' </summary>
-    Private Sub Button1_Click(sender As Object, e As RoutedEventArgs) Handles ButtonSave.Click
+    Private Sub ButtonSave_Click(sender As Object, e As RoutedEventArgs) Handles ButtonSave.Click
         WriteToFile()
     End Sub
 
@@ -329,14 +319,14 @@ Class MainWindow
         Catch excError As Exception
             ' If COM activation or the lookups fail, the method returns here and the report is
             ' saved without the structure sections.
-            Dim Result As System.Windows.Forms.DialogResult = System.Windows.Forms.MessageBox.Show("Agences is not started, Exit.")
+            System.Windows.Forms.MessageBox.Show("Agences is not started, Exit.")
 
             Exit Sub
         End Try
 
-        AddToInfoFin("")
-        AddToInfoFin(EmbeddedStringReader.ReadString(4746))
-        AddToInfoFin(EmbeddedStringReader.ReadString(4769))
+        AddToReport("")
+        AddToReport(EmbeddedStringReader.ReadString(4746))
+        AddToReport(EmbeddedStringReader.ReadString(4769))
 
         CType(objABBCursor, IABBStructureCursor).SetCursor("AdminDBFOLDER", "ReportTemplatesDBFOLDER")
         objABBCursor.MarkSubtree()
@@ -348,42 +338,42 @@ Class MainWindow
         While objABBCursor.Object.Name <> "[Var]"
             If objABBCursor.Object.ObjectType.name = "Folder" Then
 
-                Dim strTemp As ABBAspects = CType(objABBApp.AspectCategories().Item(objABBCursor.Object.id).Aspects, ABBAspects)
+                Dim folderAspects As ABBAspects = CType(objABBApp.AspectCategories().Item(objABBCursor.Object.id).Aspects, ABBAspects)
                 Dim i As Long
                 Dim j As Long
 
                 ' i is the aspect count with inherited aspects included, and j is the own count
                 ' minus i. For example, 5 in total and 3 own give i = 5 and j = -2, printed as "
                 ' 5 -2".
-                strTemp.IncludeInheritedAspects(True)
-                i = strTemp.Count
-                strTemp.IncludeInheritedAspects(False)
-                j = strTemp.Count - i
+                folderAspects.IncludeInheritedAspects(True)
+                i = folderAspects.Count
+                folderAspects.IncludeInheritedAspects(False)
+                j = folderAspects.Count - i
 
                 ' Folders whose name contains "<HQ>" get a warning suffix instead of the standard
                 ' one.
                 If objABBCursor.Object.Name.Contains("<HQ>") Then
-                    AddToInfoFin(objABBCursor.Object.id & " _ " & objABBCursor.Object.Name.PadRight(10) & " _ Number of apectCategory host : " & i.ToString.PadLeft(3) & j.ToString.PadLeft(3) & " _ Anormal Sub Folder (HQ) detected")
+                    AddToReport(objABBCursor.Object.id & " _ " & objABBCursor.Object.Name.PadRight(10) & " _ Number of apectCategory host : " & i.ToString.PadLeft(3) & j.ToString.PadLeft(3) & " _ Anormal Sub Folder (HQ) detected")
                 Else
-                    AddToInfoFin(objABBCursor.Object.id & " _ " & objABBCursor.Object.Name.PadRight(10) & " _ Number of apectCategory host : " & i.ToString.PadLeft(3) & j.ToString.PadLeft(3) & EmbeddedStringReader.ReadString(5240))
+                    AddToReport(objABBCursor.Object.id & " _ " & objABBCursor.Object.Name.PadRight(10) & " _ Number of apectCategory host : " & i.ToString.PadLeft(3) & j.ToString.PadLeft(3) & EmbeddedStringReader.ReadString(5240))
                 End If
             End If
             objABBCursor.CursorNext()
         End While
 
-        AddToInfoFin("")
-        AddToInfoFin(EmbeddedStringReader.ReadString(5290))
-        AddToInfoFin(EmbeddedStringReader.ReadString(5299))
+        AddToReport("")
+        AddToReport(EmbeddedStringReader.ReadString(5290))
+        AddToReport(EmbeddedStringReader.ReadString(5299))
 
-        Dim iCompteurBis As Integer
+        Dim objectIndex As Integer
         Dim strDate As String
         Dim strVer As String
 
         ' The index runs from 0 to Count - 1. The item named "ABBApplication" is skipped, so it
         ' gets no row.
-        While iCompteurBis < objABBObjects.Count
+        While objectIndex < objABBObjects.Count
 
-            If objABBObjects.Item(iCompteurBis).Name <> "ABBApplication" Then
+            If objABBObjects.Item(objectIndex).Name <> "ABBApplication" Then
                 'ADD INFO STRUCT
                 strDate = "Not found"
                 strVer = "Not found"
@@ -391,25 +381,25 @@ Class MainWindow
 
                 ' Version and date are only probed when the "\__H" folder exists. Within each
                 ' chain the first existing subfolder wins, and otherwise both stay "Not found".
-                If System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(iCompteurBis).Name & "\__H") Then
-                    If System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(iCompteurBis).Name & EmbeddedStringReader.ReadString(5446)) Then
+                If System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(objectIndex).Name & "\__H") Then
+                    If System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(objectIndex).Name & EmbeddedStringReader.ReadString(5446)) Then
                         strVer = EmbeddedStringReader.ReadString(788)
-                    ElseIf System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(iCompteurBis).Name & EmbeddedStringReader.ReadString(5519)) Then
+                    ElseIf System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(objectIndex).Name & EmbeddedStringReader.ReadString(5519)) Then
                         strVer = EmbeddedStringReader.ReadString(696)
-                    ElseIf System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(iCompteurBis).Name & EmbeddedStringReader.ReadString(5594)) Then
+                    ElseIf System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(objectIndex).Name & EmbeddedStringReader.ReadString(5594)) Then
                         strVer = EmbeddedStringReader.ReadString(5659)
-                    ElseIf System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(iCompteurBis).Name & EmbeddedStringReader.ReadString(5662)) Then
+                    ElseIf System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(objectIndex).Name & EmbeddedStringReader.ReadString(5662)) Then
                         strVer = EmbeddedStringReader.ReadString(5725)
 
 
                     End If
-                    If System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(iCompteurBis).Name & EmbeddedStringReader.ReadString(5728)) Then
+                    If System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(objectIndex).Name & EmbeddedStringReader.ReadString(5728)) Then
                         strDate = EmbeddedStringReader.ReadString(788)
-                    ElseIf System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(iCompteurBis).Name & EmbeddedStringReader.ReadString(5793)) Then
+                    ElseIf System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(objectIndex).Name & EmbeddedStringReader.ReadString(5793)) Then
                         strDate = EmbeddedStringReader.ReadString(696)
-                    ElseIf System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(iCompteurBis).Name & EmbeddedStringReader.ReadString(5860)) Then
+                    ElseIf System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(objectIndex).Name & EmbeddedStringReader.ReadString(5860)) Then
                         strDate = EmbeddedStringReader.ReadString(5659)
-                    ElseIf System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(iCompteurBis).Name & EmbeddedStringReader.ReadString(5927)) Then
+                    ElseIf System.IO.Directory.Exists(EmbeddedStringReader.ReadString(5434) & objABBObjects.Item(objectIndex).Name & EmbeddedStringReader.ReadString(5927)) Then
                         strDate = EmbeddedStringReader.ReadString(5725)
 
 
@@ -418,24 +408,24 @@ Class MainWindow
 
 
                 ' The progress lines written straight into txtInfo are temporary. Once
-                ' CheckStructure returns, GetInfos replaces the whole text with strInfoFin.
-                txtInfo.Text = txtInfo.Text & Environment.NewLine & objABBObjects.Item(iCompteurBis).Name & " -- OK"
+                ' CheckStructure returns, GetInfos replaces the whole text with strReport.
+                txtInfo.Text = txtInfo.Text & Environment.NewLine & objABBObjects.Item(objectIndex).Name & " -- OK"
 
                 System.Windows.Forms.Application.DoEvents()
 
-                strVer = objABBObjects.Item(iCompteurBis).Name.PadRight(10) & strVer & EmbeddedStringReader.ReadString(6011) & strDate
-                AddToInfoFin(strVer)
+                strVer = objABBObjects.Item(objectIndex).Name.PadRight(10) & strVer & EmbeddedStringReader.ReadString(6011) & strDate
+                AddToReport(strVer)
             End If
-            iCompteurBis = iCompteurBis + 1
+            objectIndex = objectIndex + 1
         End While
 
-        AddToInfoFin("")
-        AddToInfoFin(EmbeddedStringReader.ReadString(6014))
-        AddToInfoFin(EmbeddedStringReader.ReadString(5299))
-        AddToInfoFin(EmbeddedStringReader.ReadString(6035))
-        AddToInfoFin(EmbeddedStringReader.ReadString(6052))
-        AddToInfoFin(EmbeddedStringReader.ReadString(6196))
-        AddToInfoFin(EmbeddedStringReader.ReadString(6281))
+        AddToReport("")
+        AddToReport(EmbeddedStringReader.ReadString(6014))
+        AddToReport(EmbeddedStringReader.ReadString(5299))
+        AddToReport(EmbeddedStringReader.ReadString(6035))
+        AddToReport(EmbeddedStringReader.ReadString(6052))
+        AddToReport(EmbeddedStringReader.ReadString(6196))
+        AddToReport(EmbeddedStringReader.ReadString(6281))
 
         objABBCursor = Nothing
         objABBApp = Nothing
