@@ -8,7 +8,7 @@ Friend NotInheritable Class Config
     ' Base folder, and the folders below it. Each is joined to the base folder and ends with a separator,
     ' so that file names can follow it.
     Friend Const ServiceLocation As String = "C:\PrinoTro"
-    Friend Const ConfigLocation As String = " was not found. Create it, or start with plantlocation=<folder>."
+    Friend Const BaseFolderMissing As String = " was not found. Create it, or start with plantlocation=<folder>."
     Friend Const LicenseFolder As String = "\License\"
     Friend Const KeyFolder As String = "\Key\"
     Friend Const DataFolder As String = "\Data\"
@@ -25,24 +25,24 @@ Friend NotInheritable Class Config
     Friend Const service As String = "service="
     Friend Const loginterval As String = "loginterval="
     ' Keys of the parsed command line.
-    Friend Const SnapShotFolder As String = "plantlocation"
-    Friend Const logFiles As String = "service"
-    Friend Const intervals As String = "loginterval"
+    Friend Const BaseFolderKey As String = "plantlocation"
+    Friend Const ServiceModeKey As String = "service"
+    Friend Const PrecisionKey As String = "loginterval"
     ' Service modes, lower-cased: in AudReport a licensed start scans at once and the end closes the window.
     Friend Const AudReport As String = "audreport"
     Friend Const DefaultServiceMode As String = "manual"
     ' The interval argument sets the snapshot precision, in pixels per unit of the graphic's width.
-    Friend Const DefaultScanCycle As Integer = 10
-    Friend Const MinimumScanCycle As Integer = 1
-    Friend Const MaximumScanCycle As Integer = 20
+    Friend Const DefaultPrecision As Integer = 10
+    Friend Const MinimumPrecision As Integer = 1
+    Friend Const MaximumPrecision As Integer = 20
 
     ' Libraries of the plant control system that are not beside the program are loaded from
-    ' %PBS_MULTIPLAN%\parts, the folder with location1 replaced by location2 first.
+    ' %PBS_MULTIPLAN%\parts, the folder with VersionedFolder replaced by UnversionedFolder first.
     Friend Const xaml As String = "System.Xaml"
-    Friend Const progfile As String = "PBS_MULTIPLAN"
+    Friend Const PlantFolderVariable As String = "PBS_MULTIPLAN"
     Friend Const assemblyLocation As String = "\parts"
-    Friend Const location1 As String = "Reports_4.3"
-    Friend Const location2 As String = "Reports"
+    Friend Const VersionedFolder As String = "Reports_4.3"
+    Friend Const UnversionedFolder As String = "Reports"
     Friend Const appPartLocation As String = "\"
     Friend Const appPartExt As String = ".dll"
 
@@ -53,7 +53,7 @@ Friend NotInheritable Class Config
     Friend Const AspectStart As Integer = 0
     Friend Const AspectDisplayAtOnce As Integer = 0
     Friend Const AspectSequence As Integer = 1
-    Friend Const ValueCountDown As Integer = 1
+    Friend Const IndexDisplayOffset As Integer = 1
     Friend Const MaxAspectCount As Integer = 0
     ' Milliseconds between two scan ticks.
     Friend Const IntervalScan As Integer = 1000
@@ -67,12 +67,12 @@ Friend NotInheritable Class Config
     ' Texts shown in the window.
     Friend Const AspectCategoryFill As Integer = 30
     Friend Const InstanceMarker As String = " : "
-    Friend Const ServiceSeprator As String = " / "
+    Friend Const ServiceSeparator As String = " / "
     Friend Const ContainerDot As String = " - "
     Friend Const ServiceStart As String = "Start"
     Friend Const ServiceStop As String = "Stop"
     Friend Const PendingFinalRun As String = "Run complete."
-    Friend Const SerciveError As String = "The service stopped on an error; see the log file."
+    Friend Const ServiceError As String = "The service stopped on an error; see the log file."
 
     ' Texts written to the log.
     Friend Const ServiceGraphicError As String = "Service: error while preparing the run."

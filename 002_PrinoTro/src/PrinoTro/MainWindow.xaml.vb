@@ -35,7 +35,7 @@ Class MainWindow
 
     Dim currentActiveCategory As String
 
-    Dim tmr As DispatcherTimer
+    Dim scanTimer As DispatcherTimer
 
     Dim serviceReady As Boolean
 
@@ -45,7 +45,7 @@ Class MainWindow
     Private objmgr As IDisposableObjectManager
 
     Private _configuration As Dictionary(Of String, String) = New Dictionary(Of String, String)
-    Private _debugZone As String = ""
+    Private _typedKeys As String = ""
 
     Private archiveReady As Boolean
 
@@ -66,7 +66,7 @@ Class MainWindow
     ''' leaves a plain folder path.
     ''' </summary>
     Dim currentDir As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).Replace("file:\", "")
-    Dim scanInterval As Integer
+    Dim snapshotPrecision As Integer
 
 
 
@@ -88,27 +88,27 @@ Class MainWindow
             systems = Activator.CreateInstance(Runtime.InteropServices.Marshal.GetTypeFromCLSID(New Guid("7AB782D6-3F9A-465A-8521-9F2CDC4B4885")))
             abbSystem = systems.DefaultSystem
         Catch ex As Exception
-            Dim result1 As MessageBoxResult = MessageBox.Show("No aspect Directory available")
+            MessageBox.Show("No aspect Directory available")
             Close()
             Return
         End Try
 
         _configuration = getConfiguration()
 
-        If _configuration.TryGetValue(Config.SnapShotFolder, baseFolder) = False Then baseFolder = Config.ServiceLocation
-        If _configuration.TryGetValue(Config.logFiles, serviceMode) = False Then serviceMode = Config.DefaultServiceMode
+        If _configuration.TryGetValue(Config.BaseFolderKey, baseFolder) = False Then baseFolder = Config.ServiceLocation
+        If _configuration.TryGetValue(Config.ServiceModeKey, serviceMode) = False Then serviceMode = Config.DefaultServiceMode
 
         ' The value is converted to Integer on its way out of TryGetValue, so a non-numeric
         ' interval throws here. The result is then clamped to the minimum and maximum scan cycle.
-        If _configuration.TryGetValue(Config.intervals, scanInterval) = False Then scanInterval = Config.DefaultScanCycle
+        If _configuration.TryGetValue(Config.PrecisionKey, snapshotPrecision) = False Then snapshotPrecision = Config.DefaultPrecision
 
-        If scanInterval < Config.MinimumScanCycle Then scanInterval = Config.MinimumScanCycle
-        If scanInterval > Config.MaximumScanCycle Then scanInterval = Config.MaximumScanCycle
+        If snapshotPrecision < Config.MinimumPrecision Then snapshotPrecision = Config.MinimumPrecision
+        If snapshotPrecision > Config.MaximumPrecision Then snapshotPrecision = Config.MaximumPrecision
 
         ' The base folder is never created; if it is missing, a message is shown and the window
         ' closes. The subfolders below are created as needed.
         If Not Directory.Exists(baseFolder) Then
-            Dim result As MessageBoxResult = MessageBox.Show(Config.ServiceLocation & baseFolder & Config.ConfigLocation)
+            MessageBox.Show(Config.ServiceLocation & baseFolder & Config.BaseFolderMissing)
             Close()
             Return
         End If
@@ -129,18 +129,18 @@ Class MainWindow
 
         Try
             If Not Directory.Exists(dataFolder) Then
-                Dim dataDir As DirectoryInfo = Directory.CreateDirectory(dataFolder)
+                Directory.CreateDirectory(dataFolder)
             End If
             If Not Directory.Exists(hSnapshotFolder) Then
-                Dim snapshotDir As DirectoryInfo = Directory.CreateDirectory(hSnapshotFolder)
+                Directory.CreateDirectory(hSnapshotFolder)
             End If
             If Not Directory.Exists(licenseFolder) Then
-                Dim licenseDir As DirectoryInfo = Directory.CreateDirectory(licenseFolder)
+                Directory.CreateDirectory(licenseFolder)
             End If
             ' The archive subfolders must exist before Service moves the previous run's files into
             ' them.
             If Not Directory.Exists(dataFolder & Config.ArchiveFolder) Then
-                Dim archiveDir As DirectoryInfo = Directory.CreateDirectory(dataFolder & Config.ArchiveFolder)
+                Directory.CreateDirectory(dataFolder & Config.ArchiveFolder)
             End If
             If Not Directory.Exists(hSnapshotFolder & Config.ArchiveFolder) Then
                 Directory.CreateDirectory(hSnapshotFolder & Config.ArchiveFolder)
@@ -189,7 +189,7 @@ Class MainWindow
 
         LabelVersion.Content += My.Application.Info.Version.ToString
 
-        snapShot = New SnapshotWindow(decryptionKey, dataFolder, hSnapshotFolder, scanInterval, Label6.Content)
+        snapShot = New SnapshotWindow(decryptionKey, dataFolder, hSnapshotFolder, snapshotPrecision, Label6.Content)
         snapShot.isDone = True
 
         ' Splitting on CChar(Environment.NewLine) uses only the carriage return, so every line
@@ -282,9 +282,9 @@ Class MainWindow
         ' Picks the first category whose counter is below AspectDisplayAtOnce. If none is,
         ' currentActiveCategory stays empty and aspectCount keeps MaxAspectCount, which
         ' UpdateGraphics treats as the end of the run.
-        For Each APO As String In snapCounterAspects.Keys
-            If snapCounterAspects.Item(APO) < Config.AspectDisplayAtOnce Then
-                currentActiveCategory = APO 'only set category, do not change as changing will reset all values
+        For Each category As String In snapCounterAspects.Keys
+            If snapCounterAspects.Item(category) < Config.AspectDisplayAtOnce Then
+                currentActiveCategory = category 'only set category, do not change as changing will reset all values
                 abbAspects = abbSystem.AspectCategories.Item(currentActiveCategory).Aspects 'get list of aspects from current category
                 ' ARCHIVE_UP and UP include inherited aspects and every other marker excludes
                 ' them. This must match CheckSnapshotList so the count and the indexes refer to
@@ -307,10 +307,10 @@ Class MainWindow
             ' Each tick drops the old timer and the Finally block starts a new one while the
             ' service runs. So only one timer is pending, and the next tick comes
             ' Config.IntervalScan ms after this one ends, even after an exception.
-            If tmr IsNot Nothing Then
-                tmr.IsEnabled = False
-                tmr.Stop()
-                tmr = Nothing ' clear the stopwatch
+            If scanTimer IsNot Nothing Then
+                scanTimer.IsEnabled = False
+                scanTimer.Stop()
+                scanTimer = Nothing
             End If
 
             'check and get values for next run for countercounteraspect
@@ -324,15 +324,15 @@ Class MainWindow
                 abbAspect = Nothing 'clear current aspect
                 If currentActiveCategory <> "" Then
                     ' The counter is the index into abbAspects and advances by AspectSequence per
-                    ' snapshot; the label shows it offset by ValueCountDown. Past the end, the
+                    ' snapshot; the label shows it offset by IndexDisplayOffset. Past the end, the
                     ' category is reset to AspectStart and the next eligible category is chosen.
                     If snapCounterAspects.Item(currentActiveCategory) < aspectCount - Config.AspectSequence Then
                         snapCounterAspects.Item(currentActiveCategory) = snapCounterAspects.Item(currentActiveCategory) + Config.AspectSequence
                         abbAspect = abbAspects.Item(snapCounterAspects.Item(currentActiveCategory)) 'get current aspect to be applied in the user control
                         abbObject = abbAspect.Object
 
-                        lblFile.Content = abbAspect.AspectCategory.Name & Config.InstanceMarker & (snapCounterAspects.Item(currentActiveCategory) + Config.ValueCountDown).ToString _
-                         & Config.ServiceSeprator & aspectCount & Config.ContainerDot & abbObject.Name & Config.ServiceSeprator & abbAspect.Name
+                        lblFile.Content = abbAspect.AspectCategory.Name & Config.InstanceMarker & (snapCounterAspects.Item(currentActiveCategory) + Config.IndexDisplayOffset).ToString _
+                         & Config.ServiceSeparator & aspectCount & Config.ContainerDot & abbObject.Name & Config.ServiceSeparator & abbAspect.Name
                     Else
                         snapCounterAspects.Item(currentActiveCategory) = Config.AspectStart
                         getSystemAspectCount()
@@ -341,8 +341,8 @@ Class MainWindow
                             abbAspect = abbAspects.Item(snapCounterAspects.Item(currentActiveCategory)) 'get current aspect to be applied in the user control
                             abbObject = abbAspect.Object
 
-                            lblFile.Content = abbAspect.AspectCategory.Name & Config.InstanceMarker & (snapCounterAspects.Item(currentActiveCategory) + Config.ValueCountDown).ToString _
-                            & Config.ServiceSeprator & aspectCount & Config.ContainerDot & abbObject.Name & Config.ServiceSeprator & abbAspect.Name
+                            lblFile.Content = abbAspect.AspectCategory.Name & Config.InstanceMarker & (snapCounterAspects.Item(currentActiveCategory) + Config.IndexDisplayOffset).ToString _
+                            & Config.ServiceSeparator & aspectCount & Config.ContainerDot & abbObject.Name & Config.ServiceSeparator & abbAspect.Name
                         End If
 
                     End If
@@ -369,10 +369,10 @@ Class MainWindow
         Finally
             Try
                 If serviceReady = True Then
-                    tmr = New DispatcherTimer
-                    AddHandler tmr.Tick, AddressOf Me.UpdateGraphics
-                    tmr.Interval = New TimeSpan(0, 0, 0, 0, Config.IntervalScan)
-                    tmr.Start()
+                    scanTimer = New DispatcherTimer
+                    AddHandler scanTimer.Tick, AddressOf Me.UpdateGraphics
+                    scanTimer.Interval = New TimeSpan(0, 0, 0, 0, Config.IntervalScan)
+                    scanTimer.Start()
                 End If
             Catch exc As Exception
                 My.Application.Log.WriteEntry(Config.FinalTickError, TraceEventType.Error)
@@ -514,7 +514,7 @@ Class MainWindow
             End If
 
         Catch ex As Exception
-            Dim result As MessageBoxResult = MessageBox.Show(Config.SerciveError)
+            MessageBox.Show(Config.ServiceError)
             My.Application.Log.WriteEntry(Config.ServiceGraphicError, TraceEventType.Error)
             My.Application.Log.WriteException(ex)
         End Try
@@ -531,7 +531,6 @@ Class MainWindow
         ' stays open with the service shown as stopped.
         If serviceMode = Config.AudReport Or stopOverride = True Then
             Close()
-            Close()
         Else
             serviceReady = False
             UpdateServiceButton()
@@ -540,7 +539,7 @@ Class MainWindow
     End Sub
 
     Private Function getConfiguration() As Dictionary(Of String, String)
-        Dim hashTable As New Dictionary(Of String, String)
+        Dim arguments As New Dictionary(Of String, String)
         Dim value As String = ""
         Dim args As String() = Environment.GetCommandLineArgs()
 
@@ -550,55 +549,46 @@ Class MainWindow
             ' Service and interval values are lower-cased, but the folder keeps its case.
             If arg.ToLower.StartsWith(Config.plantlocation) Then
                 value = arg.Substring(arg.IndexOf("=") + 1)
-                hashTable.Add(Config.SnapShotFolder, value)
+                arguments.Add(Config.BaseFolderKey, value)
             End If
 
             If arg.ToLower.StartsWith(Config.service) Then
                 value = arg.Substring(arg.IndexOf("=") + 1).ToLower
-                hashTable.Add(Config.logFiles, value)
+                arguments.Add(Config.ServiceModeKey, value)
             End If
 
             If arg.ToLower.StartsWith(Config.loginterval) Then
 
                 value = arg.Substring(arg.IndexOf("=") + 1).ToLower
-                hashTable.Add(Config.intervals, value)
+                arguments.Add(Config.PrecisionKey, value)
             End If
         Next
-        Return hashTable
+        Return arguments
     End Function
 
 
     Private Function AssemblyResolve(ByVal sender As Object, ByVal args As ResolveEventArgs) As Assembly
 
-        ' "Fix" assembly by selecting correct System.Xaml.dll
         Try
-            Dim appName As String = args.Name
-            Dim postFix = appName.Split(","c)(0)
-            Dim retVal As Assembly = Nothing
+            Dim assemblyName = args.Name.Split(","c)(0)
 
             ' This handler never supplies assemblies whose names start with Config.xaml.
-            If postFix.StartsWith(Config.xaml) Then
-                retVal = Nothing
-                Return retVal
+            If assemblyName.StartsWith(Config.xaml) Then
+                Return Nothing
             End If
 
-            Dim fwType As String
+            Dim partsFolder As String = System.Environment.GetEnvironmentVariable(Config.PlantFolderVariable) & Config.assemblyLocation
 
-            ' Running on 32- or 64-bit system?
-            fwType = System.Environment.GetEnvironmentVariable(Config.progfile) & Config.assemblyLocation
-
-            Dim frmFolder = fwType
-            ' The folder with location1 replaced by location2 is searched first, then the
-            ' unchanged one, and the first existing file is loaded. Nothing is returned when
+            ' The folder with VersionedFolder replaced by UnversionedFolder is searched first, then
+            ' the unchanged one, and the first existing file is loaded. Nothing is returned when
             ' neither exists or any step throws.
-            frmFolder = frmFolder.Replace(Config.location1, Config.location2)
+            Dim unversionedPartsFolder = partsFolder.Replace(Config.VersionedFolder, Config.UnversionedFolder)
 
-            For Each fld In {frmFolder, fwType}
-                Dim appPath = fld & Config.appPartLocation & postFix & Config.appPartExt
+            For Each folder In {unversionedPartsFolder, partsFolder}
+                Dim assemblyPath = folder & Config.appPartLocation & assemblyName & Config.appPartExt
 
-                If File.Exists(appPath) Then
-                    retVal = Assembly.LoadFrom(appPath)
-                    Return retVal
+                If File.Exists(assemblyPath) Then
+                    Return Assembly.LoadFrom(assemblyPath)
                 End If
             Next
 
@@ -606,6 +596,7 @@ Class MainWindow
 
         End Try
 
+        Return Nothing
     End Function
 
     ''' <summary>
@@ -632,29 +623,29 @@ Class MainWindow
 
     Private Sub Window_KeyUp(ByVal sender As Object, ByVal e As Input.KeyEventArgs) Handles Me.KeyUp
         If BtnHide.Visibility = Visibility.Visible Then
-            _debugZone = ""
+            _typedKeys = ""
             Return
         End If
 
         If e.Key >= Key.A And e.Key <= Key.Z Then
-            _debugZone = _debugZone & e.Key.ToString
+            _typedKeys = _typedKeys & e.Key.ToString
         End If
 
         ' Key names are "D0" to "D9" and "NumPad0" to "NumPad9", so Substring(1) and Substring(6)
         ' keep just the digit.
         If e.Key >= Key.D0 And e.Key <= Key.D9 Then
             'Checks if keyboard is on a number and adds them to the End
-            _debugZone = _debugZone & e.Key.ToString.Substring(1)
+            _typedKeys = _typedKeys & e.Key.ToString.Substring(1)
         End If
 
         If e.Key >= Key.NumPad0 And e.Key <= Key.NumPad9 Then
             'Checks if keyboard is on a number and adds them to the End
-            _debugZone = _debugZone & e.Key.ToString.Substring(6)
+            _typedKeys = _typedKeys & e.Key.ToString.Substring(6)
         End If
 
         ' Once the typed text ends with debugCode the hidden buttons appear. The next key press
         ' only clears the buffer, so they stay until BtnHide is clicked.
-        If _debugZone.EndsWith(debugCode) Then
+        If _typedKeys.EndsWith(debugCode) Then
             BtnHide.Visibility = Visibility.Visible
             BtnFileDecrypt.Visibility = Visibility.Visible
         Else
@@ -666,7 +657,7 @@ Class MainWindow
     Private Sub BtnHide_Click(sender As Object, e As RoutedEventArgs) Handles BtnHide.Click
         BtnHide.Visibility = Visibility.Hidden
         BtnFileDecrypt.Visibility = Visibility.Hidden
-        _debugZone = ""
+        _typedKeys = ""
     End Sub
 
     Private Sub BtnFileDecrypt_Click(sender As Object, e As RoutedEventArgs) Handles BtnFileDecrypt.Click
@@ -676,14 +667,14 @@ Class MainWindow
                 File.Delete(filename)
             Next
         Else
-            Dim di As DirectoryInfo = Directory.CreateDirectory(decryptFolder)
+            Directory.CreateDirectory(decryptFolder)
         End If
 
         ' Each data file is decrypted into a file of the same name in decryptFolder, which was
         ' emptied first so it holds only this pass's output.
-        Dim bbafiles() As String = Directory.GetFiles(dataFolder)
+        Dim dataFiles() As String = Directory.GetFiles(dataFolder)
         Try
-            For Each filename In bbafiles
+            For Each filename In dataFiles
                 Dim fileData As String = snapShot.Decrypt(filename, decryptionKey)
                 Using writer As New IO.StreamWriter(decryptFolder & filename.Substring(dataFolder.Length), False)
                     writer.WriteLine(fileData)
@@ -697,7 +688,7 @@ Class MainWindow
         End Try
 
         Me.Cursor = Nothing
-        Dim r As MessageBoxResult = MessageBox.Show("Complete")
+        MessageBox.Show("Complete")
 
     End Sub
 
@@ -705,15 +696,15 @@ Class MainWindow
 
         ' Counters go back to IntervalStart, the scan timer stops, and the 800xA references are
         ' dropped before the object manager and snapshot window are disposed.
-        For Each APO As String In snapshotList.Keys
-            If snapCounterAspects.ContainsKey(APO) Then
-                snapCounterAspects.Item(APO) = Config.IntervalStart
+        For Each category As String In snapshotList.Keys
+            If snapCounterAspects.ContainsKey(category) Then
+                snapCounterAspects.Item(category) = Config.IntervalStart
             End If
         Next
 
         serviceReady = False
-        If tmr IsNot Nothing Then
-            tmr.Stop()
+        If scanTimer IsNot Nothing Then
+            scanTimer.Stop()
         End If
         abbSystem = Nothing
         systems = Nothing
