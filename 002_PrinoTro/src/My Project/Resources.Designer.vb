@@ -15,9 +15,9 @@ Namespace My.Resources
             End Get
         End Property
 
-        Friend ReadOnly Property PathSeperator() As String
+        Friend ReadOnly Property PathSeparator() As String
             Get
-                Return ResourceManager.GetString("PathSeperator")
+                Return ResourceManager.GetString("PathSeparator")
             End Get
         End Property
 
@@ -69,21 +69,21 @@ Namespace My.Resources
             End Get
         End Property
 
-        Friend ReadOnly Property Wrightings() As String
+        Friend ReadOnly Property Copyright() As String
             Get
-                Return ResourceManager.GetString("Wrightings")
+                Return ResourceManager.GetString("Copyright")
             End Get
         End Property
 
-        Friend ReadOnly Property Security() As String
+        Friend ReadOnly Property GraphicError() As String
             Get
-                Return ResourceManager.GetString("Security")
+                Return ResourceManager.GetString("GraphicError")
             End Get
         End Property
 
-        Friend ReadOnly Property NowHexConv() As String
+        Friend ReadOnly Property DecryptError() As String
             Get
-                Return ResourceManager.GetString("NowHexConv")
+                Return ResourceManager.GetString("DecryptError")
             End Get
         End Property
 
@@ -111,39 +111,39 @@ Namespace My.Resources
             End Get
         End Property
 
-        Friend ReadOnly Property ReplayDefaultAspect() As String
-            Get
-                Return ResourceManager.GetString("ReplayDefaultAspect")
-            End Get
-        End Property
-
         Friend ReadOnly Property ReplayDefaultObject() As String
             Get
                 Return ResourceManager.GetString("ReplayDefaultObject")
             End Get
         End Property
 
-        Friend ReadOnly Property ReplayDefaultSnapshot() As String
+        Friend ReadOnly Property ReplayDefaultAspect() As String
             Get
-                Return ResourceManager.GetString("ReplayDefaultSnapshot")
+                Return ResourceManager.GetString("ReplayDefaultAspect")
             End Get
         End Property
 
-        Friend ReadOnly Property ReplayDefaultUID() As String
+        Friend ReadOnly Property ReplayDefaultObjectId() As String
             Get
-                Return ResourceManager.GetString("ReplayDefaultUID")
+                Return ResourceManager.GetString("ReplayDefaultObjectId")
             End Get
         End Property
 
-        Friend ReadOnly Property ReplayDefaultViewAspect() As String
+        Friend ReadOnly Property ReplayDefaultAspectId() As String
             Get
-                Return ResourceManager.GetString("ReplayDefaultViewAspect")
+                Return ResourceManager.GetString("ReplayDefaultAspectId")
             End Get
         End Property
 
-        Friend ReadOnly Property ReplayDefaultScedit() As String
+        Friend ReadOnly Property ReplayDefaultCategory() As String
             Get
-                Return ResourceManager.GetString("ReplayDefaultScedit")
+                Return ResourceManager.GetString("ReplayDefaultCategory")
+            End Get
+        End Property
+
+        Friend ReadOnly Property ReplayDefaultCustomView() As String
+            Get
+                Return ResourceManager.GetString("ReplayDefaultCustomView")
             End Get
         End Property
 
@@ -171,9 +171,9 @@ Namespace My.Resources
             End Get
         End Property
 
-        Friend ReadOnly Property ReplayDefaultStep() As String
+        Friend ReadOnly Property ReplayDefaultPrecision() As String
             Get
-                Return ResourceManager.GetString("ReplayDefaultStep")
+                Return ResourceManager.GetString("ReplayDefaultPrecision")
             End Get
         End Property
 
@@ -183,9 +183,9 @@ Namespace My.Resources
             End Get
         End Property
 
-        Friend ReadOnly Property ReplayDefaultViewAsp() As String
+        Friend ReadOnly Property ReplayDefaultResolution() As String
             Get
-                Return ResourceManager.GetString("ReplayDefaultViewAsp")
+                Return ResourceManager.GetString("ReplayDefaultResolution")
             End Get
         End Property
 

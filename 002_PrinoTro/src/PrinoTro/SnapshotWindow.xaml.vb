@@ -24,7 +24,7 @@ Partial Public Class SnapshotWindow
 
 
     Private myBitmapImage As BitmapSource
-    Private Const MinimumAssystWidth As Integer = 425
+    Private Const MinimumSnapshotWidth As Integer = 425
     Private Const MinimumGraphicWidth As Integer = 110
 
     Friend SnapshotCanvas As New Canvas
@@ -32,24 +32,24 @@ Partial Public Class SnapshotWindow
     Dim canvas1Width As Double
     Dim XpsPages As String = String.Empty
     Dim graphicsViewerControl As AfwDynamicGraphics.GraphicsViewerControl
-    Private MediaTimer As DispatcherTimer
+    Private captureTimer As DispatcherTimer
     Private dcElement As ABB.xA.ProcessGraphics.Design.Element
     Private elementStorage As ElementStorage
     Private systemAccessAdapter As ABB.xA.ProcessGraphics.Adapter.Implementation.SystemAccessAdapter
     Private viewAspectCombination As IAspect
     Private myObject As Afw.Interop.ABBObjectAutomationInterfaces.ABBObject
     Private myAspect As Afw.Interop.ABBObjectAutomationInterfaces.ABBAspect
-    Private ABBAspectRefTFS As AspectRef
+    Private aspectReference As AspectRef
     Private sCryptoPasswd As String
     Public isDone As Boolean
     Private elementInstanceReference As ABB.xA.ProcessGraphics.Types.IElementInstanceReference
     Private EntityGuid As ABB.xA.ProcessGraphics.Types.IGenericElementId
     Private LogOnUser As String
-    Private ReputationRecipes As String
-    Private ReputationStream As String
+    Private dataFolder As String
+    Private snapshotFolder As String
     Private recipeFileName As String
-    Private sBegin As Double
-    Private sEnd As Double
+    Private captureLeft As Double
+    Private captureTop As Double
     Dim SFPrecision As Double = 492
     Dim Zoom As Double = 500
     Private Const BarHeight As Double = 44
@@ -60,10 +60,10 @@ Partial Public Class SnapshotWindow
     Private ConfigValueInterval As Integer
     Private ConfigValueTimer As Integer
 
-    Sub New(password As String, RepAssystInfo As String, RepAssystSnapshot As String, Precision As Integer, Email As String)
+    Sub New(password As String, dataPath As String, snapshotPath As String, Precision As Integer, Email As String)
         PrecisionWidth = Precision
-        ReputationRecipes = RepAssystInfo
-        ReputationStream = RepAssystSnapshot
+        dataFolder = dataPath
+        snapshotFolder = snapshotPath
         LogOnUser = Email
         ModelMode = GetConfigValueOrDefault("ModelMode", True)
         ConfigValueInterval = GetConfigValueOrDefault("Interval", 10)
@@ -101,24 +101,24 @@ Partial Public Class SnapshotWindow
 
 
     Public Function HasChanged(ByVal fileName As String) As Boolean
-        Dim UMF As String = My.Settings.ReplayDefaultUMF.ToString & myAspect.ModificationTime
+        Dim modificationLine As String = My.Settings.ReplayDefaultUMF.ToString & myAspect.ModificationTime
 
-        Dim cfileNameR As String = String.Concat(ReputationRecipes, My.Settings.ReplayFileName, fileName)
-        Dim cfileNameS As String = String.Concat(ReputationStream, My.Settings.ReplayFileName, fileName.Replace(".xaml", ".png"))
+        Dim descriptionFile As String = String.Concat(dataFolder, My.Settings.ReplayFileName, fileName)
+        Dim pictureFile As String = String.Concat(snapshotFolder, My.Settings.ReplayFileName, fileName.Replace(".xaml", ".png"))
 
-        If Not File.Exists(cfileNameR) Then
+        If Not File.Exists(descriptionFile) Then
             Return True
         Else
-            'Needs to check if the UMF is the same as before
-            If Not File.Exists(cfileNameS) OrElse New FileInfo(cfileNameS).Length <= 0 Then
+            'Needs to check if the modification line is the same as before
+            If Not File.Exists(pictureFile) OrElse New FileInfo(pictureFile).Length <= 0 Then
                 Return True
             Else
-                Dim stContent As String = Decrypt(cfileNameR, sCryptoPasswd)
-                If stContent.Length > 44 Then
-                    Dim cfileNameS_UMF As String = stContent.Substring(44, UMF.Length)
-                    If cfileNameS_UMF = UMF Then
-                        File.Move(cfileNameR, cfileNameR.Replace(String.Concat(ReputationRecipes, My.Settings.ReplayFileName), ReputationRecipes))
-                        File.Move(cfileNameS, cfileNameS.Replace(String.Concat(ReputationStream, My.Settings.ReplayFileName), ReputationStream))
+                Dim content As String = Decrypt(descriptionFile, sCryptoPasswd)
+                If content.Length > 44 Then
+                    Dim storedModificationLine As String = content.Substring(44, modificationLine.Length)
+                    If storedModificationLine = modificationLine Then
+                        File.Move(descriptionFile, descriptionFile.Replace(String.Concat(dataFolder, My.Settings.ReplayFileName), dataFolder))
+                        File.Move(pictureFile, pictureFile.Replace(String.Concat(snapshotFolder, My.Settings.ReplayFileName), snapshotFolder))
                         Return False
                     Else
                         Return True
@@ -144,37 +144,30 @@ Partial Public Class SnapshotWindow
             Me.myAspect = myAspect
             strCode = Code
 
-            strFileName = String.Concat(myObject.Name(), My.Resources.PathSeperator, myAspect.Name(), My.Resources.PathSeperator, myObject.id().ToString(), My.Resources.PathSeperator, myAspect.id().ToString(), ".xaml")
-            convFileName = strFileName.Replace(My.Resources.SpecialCrF, My.Resources.PathSeperator) ' Fix possible characters that may lead to error
-            convFileName = convFileName.Replace(My.Resources.SpecialCrT, My.Resources.PathSeperator) ' Fix possible characters that may lead to error
-            convFileName = convFileName.Replace(My.Resources.SpecialBSL, My.Resources.PathSeperator) ' Fix possible characters that may lead to error
-            convFileName = convFileName.Replace(My.Resources.SpecialSSL, My.Resources.PathSeperator) ' Fix possible characters that may lead to error
-            convFileName = convFileName.Replace(My.Resources.SpecialCLN, My.Resources.PathSeperator) ' Fix possible characters that may lead to error
-            convFileName = convFileName.Replace(My.Resources.SpecialDOT, My.Resources.PathSeperator) ' Fix possible characters that may lead to error
-            convFileName = convFileName.Replace(My.Resources.SpecialWTR, My.Resources.PathSeperator) ' Fix possible characters that may lead to error
-            convFileName = convFileName.Replace(My.Resources.SpecialWTR & My.Resources.SpecialWTR, My.Resources.PathSeperator) ' Fix possible characters that may lead to error
-            convFileName = convFileName.Replace(My.Resources.SpecialSSPC, My.Resources.PathSeperator) ' Fix possible characters that may lead to error
-
-            Dim ObjName As String
-            Dim AspName As String
-
-            ObjName = myObject.Name()
-            AspName = myAspect.Name()
-
+            strFileName = String.Concat(myObject.Name(), My.Resources.PathSeparator, myAspect.Name(), My.Resources.PathSeparator, myObject.id().ToString(), My.Resources.PathSeparator, myAspect.id().ToString(), ".xaml")
+            convFileName = strFileName.Replace(My.Resources.SpecialCrF, My.Resources.PathSeparator) ' Fix possible characters that may lead to error
+            convFileName = convFileName.Replace(My.Resources.SpecialCrT, My.Resources.PathSeparator) ' Fix possible characters that may lead to error
+            convFileName = convFileName.Replace(My.Resources.SpecialBSL, My.Resources.PathSeparator) ' Fix possible characters that may lead to error
+            convFileName = convFileName.Replace(My.Resources.SpecialSSL, My.Resources.PathSeparator) ' Fix possible characters that may lead to error
+            convFileName = convFileName.Replace(My.Resources.SpecialCLN, My.Resources.PathSeparator) ' Fix possible characters that may lead to error
+            convFileName = convFileName.Replace(My.Resources.SpecialDOT, My.Resources.PathSeparator) ' Fix possible characters that may lead to error
+            convFileName = convFileName.Replace(My.Resources.SpecialWTR, My.Resources.PathSeparator) ' Fix possible characters that may lead to error
+            convFileName = convFileName.Replace(My.Resources.SpecialWTR & My.Resources.SpecialWTR, My.Resources.PathSeparator) ' Fix possible characters that may lead to error
+            convFileName = convFileName.Replace(My.Resources.SpecialSSPC, My.Resources.PathSeparator) ' Fix possible characters that may lead to error
 
             If Not HasChanged(convFileName) Then
                 isDone = True
                 Exit Sub
             End If
 
-            ABBAspectRefTFS = Nothing
-            ABBAspectRefTFS = New AspectRef(myAspect.Object.id, myAspect.id)
+            aspectReference = Nothing
+            aspectReference = New AspectRef(myAspect.Object.id, myAspect.id)
 
             viewAspectCombination = Nothing
             SnapshotCanvas.Children.Clear()
             Try
 
-                viewAspectCombination = objectManager.AspectObjectsOperations.GetAspect(ABBAspectRefTFS.ObjectId, ABBAspectRefTFS.AspectId)
+                viewAspectCombination = objectManager.AspectObjectsOperations.GetAspect(aspectReference.ObjectId, aspectReference.AspectId)
 
             Catch ex As Exception
 
@@ -216,7 +209,6 @@ Partial Public Class SnapshotWindow
 
             Dim query As String = ""
             Dim scode As String
-            Dim r As Integer
             Dim p As Integer
 
             Try
@@ -237,8 +229,8 @@ Partial Public Class SnapshotWindow
 
                 SFPrecision = 10 'Sets a typical distance that will be covered by each snapshot.
 
-                If dcElement.Width * SFPrecision < MinimumAssystWidth Then
-                    SFPrecision = MinimumAssystWidth / dcElement.Width
+                If dcElement.Width * SFPrecision < MinimumSnapshotWidth Then
+                    SFPrecision = MinimumSnapshotWidth / dcElement.Width
                 End If
 
                 If (dcElement.Width * SFPrecision > lWidth) Then
@@ -261,26 +253,24 @@ Partial Public Class SnapshotWindow
                 Zoom = PrecisionWidth / SFPrecision
                 SFPrecision = SFPrecision * Zoom
 
-                sBegin = 0.0
-                sEnd = 44.0
-
-                r = 0
+                captureLeft = 0.0
+                captureTop = BarHeight
 
                 scode = (My.Settings.ReplayDefaultUMF.ToString + myAspect.ModificationTime.ToString) + Environment.NewLine
-                scode += (String.Concat(My.Resources.ReplayDefaultAspect, myObject.Name()) + Environment.NewLine)
-                scode += (String.Concat(My.Resources.ReplayDefaultObject, myAspect.Name()) + Environment.NewLine)
-                scode += (String.Concat(My.Resources.ReplayDefaultSnapshot, myObject.id().ToString()) + Environment.NewLine)
-                scode += (String.Concat(My.Resources.ReplayDefaultUID, myAspect.id().ToString()) + Environment.NewLine)
-                scode += (String.Concat(My.Resources.ReplayDefaultViewAspect, myAspect.AspectCategory.Name) + Environment.NewLine)
-                scode += (String.Concat(My.Resources.ReplayDefaultScedit, dcElement.GetCustomViewSelection().GetPresentation(False, False, False, False) + Environment.NewLine))
+                scode += (String.Concat(My.Resources.ReplayDefaultObject, myObject.Name()) + Environment.NewLine)
+                scode += (String.Concat(My.Resources.ReplayDefaultAspect, myAspect.Name()) + Environment.NewLine)
+                scode += (String.Concat(My.Resources.ReplayDefaultObjectId, myObject.id().ToString()) + Environment.NewLine)
+                scode += (String.Concat(My.Resources.ReplayDefaultAspectId, myAspect.id().ToString()) + Environment.NewLine)
+                scode += (String.Concat(My.Resources.ReplayDefaultCategory, myAspect.AspectCategory.Name) + Environment.NewLine)
+                scode += (String.Concat(My.Resources.ReplayDefaultCustomView, dcElement.GetCustomViewSelection().GetPresentation(False, False, False, False) + Environment.NewLine))
                 scode += (String.Concat(My.Resources.ReplayDefaultPresMode, dcElement.PresentationMode.ToString + Environment.NewLine))
                 scode += (String.Concat(My.Resources.ReplayDefaultObjAware, dcElement.ObjectAware.ToString + Environment.NewLine))
                 scode += (String.Concat(My.Resources.ReplayDefaultWidth, dcElement.Width.ToString + Environment.NewLine))
                 scode += (String.Concat(My.Resources.ReplayDefaultHeight, dcElement.Height.ToString + Environment.NewLine))
-                scode += (String.Concat(My.Resources.ReplayDefaultStep, SFPrecision.ToString + Environment.NewLine))
+                scode += (String.Concat(My.Resources.ReplayDefaultPrecision, SFPrecision.ToString + Environment.NewLine))
                 scode += (String.Concat(My.Resources.ReplayDefaultSFactor, Environment.NewLine))
 
-                scode += (String.Concat(My.Resources.ReplayDefaultViewAsp, (96.0).ToString() + Environment.NewLine))
+                scode += (String.Concat(My.Resources.ReplayDefaultResolution, (96.0).ToString() + Environment.NewLine))
 
                 scode += (String.Concat(My.Resources.ReplayDefaultHasVAIC, Environment.NewLine))
 
@@ -361,29 +351,23 @@ Partial Public Class SnapshotWindow
                         graphicsViewerControl.MaxHeight = canvas1Height
                         graphicsViewerControl.Background = Brushes.LightGray
 
-                        Dim localValues As IEnumerator = graphicsViewerControl.GetLocalValueEnumerator()
-                        Do While localValues.MoveNext()
-                            Dim entry As Object = localValues.Current
-
-                        Loop
-
                         SnapshotCanvas.Children.Clear()
-                        Dim pos As Integer = SnapshotCanvas.Children.Add(graphicsViewerControl)
+                        SnapshotCanvas.Children.Add(graphicsViewerControl)
                         Canvas.SetLeft(graphicsViewerControl, 3)
                         Canvas.SetTop(graphicsViewerControl, 25)
 
-                        If canvas1Width > 425 Then
+                        If canvas1Width > MinimumSnapshotWidth Then
                             Dim label1 As New System.Windows.Controls.Label
                             label1.Background = Brushes.Transparent
                             label1.Padding = New Thickness(0)
                             label1.FontSize = 22
                             label1.Height = 36
                             label1.Foreground = Brushes.Blue
-                            label1.Content = My.Resources.Wrightings + LogOnUser
+                            label1.Content = My.Resources.Copyright + LogOnUser
                             Canvas.SetLeft(label1, 3.0)
                             Canvas.SetTop(label1, canvas1Height)
 
-                            pos = SnapshotCanvas.Children.Add(label1)
+                            SnapshotCanvas.Children.Add(label1)
                         End If
 
                         canvas1Height += 92
@@ -399,24 +383,22 @@ Partial Public Class SnapshotWindow
 
                 End If
 
-                convFileName = String.Concat(ReputationRecipes, convFileName)
-                Dim text As String
+                convFileName = String.Concat(dataFolder, convFileName)
 
-                Using logWriter As New StreamWriter(convFileName, False)
-                    text = New StringCipher(sCryptoPasswd).Encrypt(query)
-                    logWriter.WriteLine(text)
+                Using writer As New StreamWriter(convFileName, False)
+                    writer.WriteLine(New StringCipher(sCryptoPasswd).Encrypt(query))
                 End Using
 
-            Catch y As Exception
+            Catch ex As Exception
                 My.Application.Log.WriteEntry(convFileName, TraceEventType.Error)
-                My.Application.Log.WriteException(y)
+                My.Application.Log.WriteException(ex)
                 isDone = True
                 Exit Sub
             End Try
 
-        Catch x As Exception
-            My.Application.Log.WriteEntry(My.Resources.Security, TraceEventType.Error)
-            My.Application.Log.WriteException(x)
+        Catch ex As Exception
+            My.Application.Log.WriteEntry(My.Resources.GraphicError, TraceEventType.Error)
+            My.Application.Log.WriteException(ex)
             My.Application.Log.WriteEntry(convFileName, TraceEventType.Error)
             isDone = True
             Exit Sub
@@ -424,59 +406,56 @@ Partial Public Class SnapshotWindow
 
     End Sub
 
-    Public Function Decrypt(ByVal f As String, ByVal password As String) As String
+    Public Function Decrypt(ByVal fileName As String, ByVal password As String) As String
 
-        Dim logFile As New StreamReader(f)
-        Dim content As String = logFile.ReadToEnd()
+        Dim reader As New StreamReader(fileName)
+        Dim content As String = reader.ReadToEnd()
 
-        logFile.Close()
-        logFile.Dispose()
-        Dim sLine As String
-        Dim crypt As New StringCipher(password)
+        reader.Close()
+        Dim text As String
+        Dim cipher As New StringCipher(password)
         Try
-            sLine = crypt.Decrypt(content)
+            text = cipher.Decrypt(content)
 
         Catch ex As CryptographicException
-            sLine = My.Resources.NowHexConv
+            text = My.Resources.DecryptError
 
         End Try
-        Return sLine
+        Return text
     End Function
 
     Private Sub CaptureCanvas(ByVal panel As Panel)
         Dim uriSource As String = My.Resources.packUriPrefix
 
-        Dim uriSource2 As New Uri(uriSource)
+        Dim packUri As New Uri(uriSource)
 
         Try
-            Dim imagToSnap As Visual
+            Dim pageVisual As Visual
             Using ms As New MemoryStream()
-                Dim inStream As Package = Package.Open(ms, FileMode.Create, FileAccess.ReadWrite)
-                PackageStore.AddPackage(uriSource2, inStream)
-                Using xpsDoc As New XpsDocument(inStream, CompressionOption.Normal, uriSource)
+                Dim xpsPackage As Package = Package.Open(ms, FileMode.Create, FileAccess.ReadWrite)
+                PackageStore.AddPackage(packUri, xpsPackage)
+                Using xpsDoc As New XpsDocument(xpsPackage, CompressionOption.Normal, uriSource)
 
                     Dim context As AfwDynamicGraphics.Context = CType(panel.Children(0), AfwDynamicGraphics.GraphicsViewerControl).Context
-                    imagToSnap = CreateXpsDocument(xpsDoc, panel)
-                    myBitmapImage = RenderBitmapSource(imagToSnap, canvas1Width, canvas1Height)
+                    pageVisual = CreateXpsDocument(xpsDoc, panel)
+                    myBitmapImage = RenderBitmapSource(pageVisual, canvas1Width, canvas1Height)
 
                 End Using
-                ms.Dispose()
-                ms.Close()
             End Using
-        Catch putMyException0 As Exception
+        Catch ex As Exception
             My.Application.Log.WriteEntry(My.Resources.RepError, TraceEventType.Error)
-            My.Application.Log.WriteException(putMyException0)
+            My.Application.Log.WriteException(ex)
             myBitmapImage = Nothing
             Return
         Finally
             Try
-                If PackageStore.GetPackage(uriSource2) IsNot Nothing Then
-                    PackageStore.RemovePackage(uriSource2)
+                If PackageStore.GetPackage(packUri) IsNot Nothing Then
+                    PackageStore.RemovePackage(packUri)
                 End If
-            Catch ext0 As Exception
+            Catch ex As Exception
                 My.Application.Log.WriteEntry(My.Resources.RepError, TraceEventType.Error)
-                My.Application.Log.WriteException(ext0)
-                My.Application.Log.WriteEntry(My.Resources.RepError + ext0.StackTrace, TraceEventType.Error)
+                My.Application.Log.WriteException(ex)
+                My.Application.Log.WriteEntry(My.Resources.RepError + ex.StackTrace, TraceEventType.Error)
             End Try
         End Try
 
@@ -506,7 +485,7 @@ Partial Public Class SnapshotWindow
                     viewbox.Child = presenter
                     viewbox.Stretch = System.Windows.Media.Stretch.Fill
                     viewbox.Measure(New System.Windows.Size((bmWidth), (bmHeight)))
-                    viewbox.Arrange(New Rect(sBegin, sEnd, bmWidth, bmHeight))
+                    viewbox.Arrange(New Rect(captureLeft, captureTop, bmWidth, bmHeight))
                     viewbox.UpdateLayout()
                     rtb.Render(viewbox)
 
@@ -564,9 +543,9 @@ Partial Public Class SnapshotWindow
 
     Private Sub imageCaptureTimer_Tick(ByVal sender As Object, ByVal e As EventArgs)
         Try
-            MediaTimer.Stop()
-            MediaTimer.IsEnabled = False
-            RemoveHandler MediaTimer.Tick, AddressOf imageCaptureTimer_Tick
+            captureTimer.Stop()
+            captureTimer.IsEnabled = False
+            RemoveHandler captureTimer.Tick, AddressOf imageCaptureTimer_Tick
 
             Dim n As Integer = 0
             Do While (graphicsViewerControl.IsLoaded = False Or ModelMode = True) AndAlso n < ConfigValueInterval ' Must wait until the control is fully loaded
@@ -582,18 +561,18 @@ Partial Public Class SnapshotWindow
 
             Dim encoder As New PngBitmapEncoder
 
-            Dim convFileName As String = String.Concat(myObject.Name(), My.Resources.PathSeperator, myAspect.Name(), My.Resources.PathSeperator, myObject.id().ToString(), My.Resources.PathSeperator, myAspect.id().ToString(), ".png")
-            convFileName = convFileName.Replace(My.Resources.SpecialCrF, My.Resources.PathSeperator) ' Fix possible characters that may lead to error
-            convFileName = convFileName.Replace(My.Resources.SpecialCrT, My.Resources.PathSeperator) ' Fix possible characters that may lead to error
-            convFileName = convFileName.Replace(My.Resources.SpecialBSL, My.Resources.PathSeperator) ' Fix possible characters that may lead to error
-            convFileName = convFileName.Replace(My.Resources.SpecialSSL, My.Resources.PathSeperator) ' Fix possible characters that may lead to error
-            convFileName = convFileName.Replace(My.Resources.SpecialCLN, My.Resources.PathSeperator) ' Fix possible characters that may lead to error
-            convFileName = convFileName.Replace(My.Resources.SpecialDOT, My.Resources.PathSeperator) ' Fix possible characters that may lead to error
-            convFileName = convFileName.Replace(My.Resources.SpecialWTR, My.Resources.PathSeperator) ' Fix possible characters that may lead to error
-            convFileName = convFileName.Replace(My.Resources.SpecialWTR & My.Resources.SpecialWTR, My.Resources.PathSeperator) ' Fix pproblems on UTF8
-            convFileName = convFileName.Replace(My.Resources.SpecialSSPC, My.Resources.PathSeperator) ' Fix problems on UTF8
+            Dim convFileName As String = String.Concat(myObject.Name(), My.Resources.PathSeparator, myAspect.Name(), My.Resources.PathSeparator, myObject.id().ToString(), My.Resources.PathSeparator, myAspect.id().ToString(), ".png")
+            convFileName = convFileName.Replace(My.Resources.SpecialCrF, My.Resources.PathSeparator) ' Fix possible characters that may lead to error
+            convFileName = convFileName.Replace(My.Resources.SpecialCrT, My.Resources.PathSeparator) ' Fix possible characters that may lead to error
+            convFileName = convFileName.Replace(My.Resources.SpecialBSL, My.Resources.PathSeparator) ' Fix possible characters that may lead to error
+            convFileName = convFileName.Replace(My.Resources.SpecialSSL, My.Resources.PathSeparator) ' Fix possible characters that may lead to error
+            convFileName = convFileName.Replace(My.Resources.SpecialCLN, My.Resources.PathSeparator) ' Fix possible characters that may lead to error
+            convFileName = convFileName.Replace(My.Resources.SpecialDOT, My.Resources.PathSeparator) ' Fix possible characters that may lead to error
+            convFileName = convFileName.Replace(My.Resources.SpecialWTR, My.Resources.PathSeparator) ' Fix possible characters that may lead to error
+            convFileName = convFileName.Replace(My.Resources.SpecialWTR & My.Resources.SpecialWTR, My.Resources.PathSeparator) ' Fix problems on UTF8
+            convFileName = convFileName.Replace(My.Resources.SpecialSSPC, My.Resources.PathSeparator) ' Fix problems on UTF8
 
-            convFileName = String.Concat(ReputationStream, convFileName)
+            convFileName = String.Concat(snapshotFolder, convFileName)
             Using stream As New FileStream(convFileName, FileMode.Create)
                 encoder.Frames.Add(BitmapFrame.Create(myBitmapImage))
                 encoder.Save(stream)
@@ -609,17 +588,17 @@ Partial Public Class SnapshotWindow
 
     Private Sub StartCaptureTimer()
         Try
-            If (Not MediaTimer Is Nothing) Then
+            If (Not captureTimer Is Nothing) Then
 
-                MediaTimer.IsEnabled = False
-                MediaTimer.Stop()
-                MediaTimer = Nothing
+                captureTimer.IsEnabled = False
+                captureTimer.Stop()
+                captureTimer = Nothing
 
             End If
-            MediaTimer = New DispatcherTimer()
-            AddHandler MediaTimer.Tick, AddressOf imageCaptureTimer_Tick
-            MediaTimer.Interval = New TimeSpan(0, 0, 0, 0, 50)
-            MediaTimer.Start()
+            captureTimer = New DispatcherTimer()
+            AddHandler captureTimer.Tick, AddressOf imageCaptureTimer_Tick
+            captureTimer.Interval = New TimeSpan(0, 0, 0, 0, 50)
+            captureTimer.Start()
 
         Catch ex As Exception
             My.Application.Log.WriteEntry(My.Resources.Timer, TraceEventType.Error)
@@ -635,7 +614,6 @@ Partial Public Class SnapshotWindow
 
     Private Function CreateXpsDocument(ByVal doc As XpsDocument, ByVal myElements As System.Windows.UIElement) As System.Windows.Media.Visual
         Try
-            Dim childrenCount As Integer = SnapshotCanvas.Children.Count
             Dim writer As XpsDocumentWriter = XpsDocument.CreateXpsDocumentWriter(doc)
             writer.Write(myElements)
 
